@@ -1,0 +1,491 @@
+Imports OBRIVIA.Data
+Imports OBRIVIA.Web
+Imports OBRIVIA.Security
+Imports OBRIVIA.Utilities
+Imports OBRIVIA.Utilities.General
+Imports OBRIVIA.Processing
+
+Public Class Sending
+    Shared Function SendEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+        If dm Is Nothing Then dm = New DataManager()
+        Dim mb = New Limilabs.Mail.MailBuilder()
+        mb.Html = "<p>" & Body.ToString() & "</p>"
+        mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+        mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+
+        If [To].Contains(";") Then
+            Dim ary As String() = [To].Split(";")
+            For Each ts As String In ary
+                If Not Util.IsBlank(Trim(ts)) Then mb.To.Add(New Limilabs.Mail.Headers.MailBox(ts))
+            Next
+        Else
+            mb.To.Add(New Limilabs.Mail.Headers.MailBox([To]))
+        End If
+
+        If Not Util.IsBlank(CC) Then
+            If CC.HasItems(";") Then
+                For Each st As String In CC.GetItems(";")
+                    If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
+                Next
+            Else
+                mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
+            End If
+        End If
+        If Not IsDBNull(Attachments) Then
+            Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
+            For Each obj In atts
+                If Not obj Is Nothing Then
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
+                End If
+            Next
+        End If
+        Dim message As Limilabs.Mail.IMail = mb.Create()
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        Using smtp As New Limilabs.Client.SMTP.Smtp()
+            If EmailAccount.UseSTARTTLS Then
+                smtp.Connect(EmailAccount.SMTPHost)
+                AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
+                smtp.StartTLS()
+            Else
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, EmailAccount.UseSSL)
+            End If
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                smtp.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                smtp.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim status As Limilabs.Client.SMTP.SendMessageResult = smtp.SendMessage(message)
+            If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
+                If Mode = cns.global.FienMailsTXCreate Then
+                    Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
+                    Dim messageId As String = message.MessageID
+                    Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
+                    Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
+                End If
+            End If
+            smtp.Close()
+        End Using
+        Return True
+    End Function
+
+    Shared Function ReplyEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+        If dm Is Nothing Then dm = New DataManager()
+        Dim mb As Limilabs.Mail.MailBuilder
+        If Mode = cns.global.FienMailsTXCreate Then
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+            Else
+                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+            End If
+
+            mb = New Limilabs.Mail.MailBuilder()
+            mb.Html = html
+            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+        Else
+            Dim reply As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
+            reply.Html = Body.ToString()
+            reply.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb = reply.Reply(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+            mb.To.Clear()
+        End If
+
+        If [To].Contains(";") Then
+            Dim ary As String() = [To].Split(";")
+            For Each ts As String In ary
+                If Not Util.IsBlank(Trim(ts)) Then mb.To.Add(New Limilabs.Mail.Headers.MailBox(ts))
+            Next
+        Else
+            mb.To.Add(New Limilabs.Mail.Headers.MailBox([To]))
+        End If
+
+        If Not Util.IsBlank(CC) Then
+            If CC.HasItems(";") Then
+                For Each st As String In CC.GetItems(";")
+                    If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
+                Next
+            Else
+                mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
+            End If
+        End If
+        If Not IsDBNull(Attachments) Then
+            Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
+            For Each obj In atts
+                If Not obj Is Nothing Then
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
+                End If
+            Next
+        End If
+        Dim message As Limilabs.Mail.IMail = mb.Create()
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        Using smtp As New Limilabs.Client.SMTP.Smtp()
+            If EmailAccount.UseSTARTTLS Then
+                smtp.Connect(EmailAccount.SMTPHost)
+                AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
+                smtp.StartTLS()
+            Else
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, EmailAccount.UseSSL)
+            End If
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                smtp.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                smtp.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim status As Limilabs.Client.SMTP.SendMessageResult = smtp.SendMessage(message)
+            If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
+                If Mode = cns.global.FienMailsTXCreate Then
+                    Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
+                    Dim messageId As String = message.MessageID
+                    Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
+                    Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
+                End If
+            End If
+            smtp.Close()
+        End Using
+        Return True
+    End Function
+
+    Shared Function ReplyAllEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, ToAll As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+        If dm Is Nothing Then dm = New DataManager()
+        Dim mb As Limilabs.Mail.MailBuilder
+        If Mode = cns.global.FienMailsTXCreate Then
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+            Else
+                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+            End If
+
+            mb = New Limilabs.Mail.MailBuilder()
+            mb.Html = html
+            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+        Else
+            Dim replyAll As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
+            replyAll.Html = Body.ToString()
+            replyAll.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb = replyAll.ReplyToAll(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+            mb.To.Clear()
+            mb.Cc.Clear()
+        End If
+
+        If ToAll.Contains(";") Then
+            Dim ary As String() = ToAll.Split(";")
+            For Each ts As String In ary
+                If Not Util.IsBlank(Trim(ts)) Then mb.To.Add(New Limilabs.Mail.Headers.MailBox(ts))
+            Next
+        Else
+            mb.To.Add(New Limilabs.Mail.Headers.MailBox(ToAll))
+        End If
+        If Not Util.IsBlank(CC) Then
+            If CC.HasItems(";") Then
+                For Each st As String In CC.GetItems(";")
+                    If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
+                Next
+            Else
+                mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
+            End If
+        End If
+        If Not IsDBNull(Attachments) Then
+            Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
+            For Each obj In atts
+                If Not obj Is Nothing Then
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
+                End If
+            Next
+        End If
+        Dim message As Limilabs.Mail.IMail = mb.Create()
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        Using smtp As New Limilabs.Client.SMTP.Smtp()
+            If EmailAccount.UseSTARTTLS Then
+                smtp.Connect(EmailAccount.SMTPHost)
+                AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
+                smtp.StartTLS()
+            Else
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, EmailAccount.UseSSL)
+            End If
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                smtp.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                smtp.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim status As Limilabs.Client.SMTP.SendMessageResult = smtp.SendMessage(message)
+            If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
+                If Mode = cns.global.FienMailsTXCreate Then
+                    Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
+                    Dim messageId As String = message.MessageID
+                    Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
+                    Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
+                End If
+            End If
+            smtp.Close()
+        End Using
+        Return True
+
+    End Function
+
+    Shared Function DeleteEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageIds As String, Mode As String, Optional ByVal dm As DataManager = Nothing) As Object
+        If dm Is Nothing Then dm = New DataManager()
+        If Mode = cns.global.FienMailsTXCreate Then
+            Dim bc As BaseCollection = New BaseCollection()
+            bc.Item(cns.global.tMessageIds) = MessageIds
+            bc.Item(cns.global.tSize) = ObjectName
+            bc.Item(cns.global.tColId) = ObjectId
+            If dm.ExecuteStored(cns.global.Deletes, bc) Then
+                If dm.GetValue(cns.global.FienMailsTXCount & MessageIds & cns.global.FienMailsTXSuffix) = 0 Then
+                    dm.ExecuteSql(cns.global.FienMailsTXDelete & MessageIds & cns.global.FienMailsTXSuffix)
+                    DeleteAttachments(dm, ObjectName, MessageIds)
+                End If
+            End If
+        Else
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageIds & cns.global.FienMailsTXSuffix
+            Dim td As DataTable = dm.DataTable(String.Format(strQuery))
+            For Each row As DataRow In td.Rows
+                If dm.GetValue(cns.global.FienMailsTXCount & MessageIds & cns.global.FienMailsTXSuffix) > 0 Then
+                    Dim aff As Integer = dm.ExecuteSql(String.Format(cns.global.FienMailsTXDeleteMessageId, MessageIds))
+                    If aff Then
+                        DeleteMailImap(EmailAccount, row("uid"), row("imapfolder"), dm)
+                    End If
+                Else
+                    Dim bc As BaseCollection = New BaseCollection()
+                    bc.Item(cns.global.tMessageIds) = MessageIds
+                    If dm.ExecuteStored(cns.global.DeleteByMessageId, bc) Then
+                        DeleteMailImap(EmailAccount, row("uid"), row("imapfolder"), dm)
+                    End If
+                End If
+            Next
+        End If
+        Return True
+    End Function
+
+    Shared Function DeleteMailImap(EmailAccount As EmailAccount, Uids As String, Folder As String, dm As DataManager)
+        Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo
+        Using imap As New Limilabs.Client.IMAP.Imap()
+            imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                imap.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+
+            InboxFolder = imap.GetFolders().Where(Function(f) f.Name.ToLower() = Folder.ToLower()).ElementAtOrDefault(0)
+            imap.Select(InboxFolder)
+            Dim uids_ As List(Of Long) = imap.Search(Limilabs.Client.IMAP.Expression.UID(Limilabs.Client.IMAP.Range.One(Uids)))
+            If uids_.Count = 0 Then
+                imap.Close()
+                Return True
+            End If
+            Dim uid As Long = uids_(0)
+            imap.DeleteMessageByUID(uid)
+            imap.Close()
+        End Using
+        Return True
+    End Function
+
+    Shared Function DeleteAttachments(dm As DataManager, ObjectName As String, MessageIds As String)
+        Dim mailPath As String = Convert.ToString(dm.GetValue(String.Format(cns.global.mailsRootPath, ObjectName)))
+        If mailPath.EndsWith(cns.global.cbSlash) = False AndAlso mailPath.EndsWith(cns.global.cbBackSlash) = False Then
+            If mailPath.Contains(cns.global.cbBackSlash) Then
+                mailPath = mailPath & cns.global.cbBackSlash
+            Else
+                mailPath = mailPath & cns.global.cbSlash
+            End If
+        End If
+        If mailPath.StartsWith(cns.global.cbSlash) = False AndAlso mailPath.StartsWith(cns.global.dbSlash) = False Then
+            If mailPath.Contains(cns.global.cbBackSlash) Then
+                mailPath = cns.global.dbSlash & mailPath
+            Else
+                mailPath = cns.global.cbSlash & mailPath
+            End If
+        End If
+        If mailPath.Contains(cns.global.cbBackSlash) Then
+            mailPath = mailPath & MessageIds & cns.global.cbBackSlash
+        Else
+            mailPath = mailPath & MessageIds & cns.global.cbSlash
+        End If
+        mailPath = GlobalVars.ConfToken.MapMailPath(mailPath)
+        If System.IO.Directory.Exists(mailPath) Then
+            System.IO.Directory.Delete(mailPath, True)
+        End If
+        Return True
+    End Function
+
+    Shared Function DownloadAttachmentImap(EmailAccount As EmailAccount, MessageId As String, SafeFileName As String, Optional ByVal dm As DataManager = Nothing) As String
+        If dm Is Nothing Then dm = New DataManager()
+        Dim mail As Limilabs.Mail.IMail
+        Dim uid As Long
+        Dim mailClientPath As String = Nothing
+        Using imap As New Limilabs.Client.IMAP.Imap()
+            imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                imap.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageId & cns.global.FienMailsTXSuffix
+            Dim td As DataTable = dm.DataTable(String.Format(strQuery))
+            For Each row As DataRow In td.Rows
+                Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
+                imap.Select(InboxFolder)
+                uid = imap.Search(Limilabs.Client.IMAP.Expression.UID(Limilabs.Client.IMAP.Range.One(row("uid"))))(0)
+                Dim mb As New Limilabs.Mail.MailBuilder()
+                mail = mb.CreateFromEml(imap.GetMessageByUID(uid))
+                For Each at As Limilabs.Mail.MIME.MimeData In mail.Attachments
+                    If at.SafeFileName = SafeFileName Then
+                        mailClientPath = GlobalVars.ConfToken.MapPath(cns.global.mailClientPath)
+                        If Not System.IO.Directory.Exists(mailClientPath) Then System.IO.Directory.CreateDirectory(mailClientPath)
+                        If System.IO.File.Exists(mailClientPath & SafeFileName) Then System.IO.File.Delete(mailClientPath & SafeFileName)
+                        at.Save(mailClientPath & SafeFileName)
+                        Exit For
+                    End If
+                Next
+                imap.Close()
+            Next
+        End Using
+        Dim lnkd = New Utilities.Download With {.Path = mailClientPath & SafeFileName, .DeleteAfterDownload = True}.GetLink()
+        Return lnkd
+
+    End Function
+
+    Shared Function DownloadAttachmentBD(MessageId As String, SafeFileName As String, Optional ByVal dm As DataManager = Nothing) As String
+        If dm Is Nothing Then dm = New DataManager()
+        Dim path As String = Convert.ToString(dm.GetValue(String.Format(cns.global.fienMailsTXSelectAttributePath, MessageId, SafeFileName)))
+        Dim lnkd = New Utilities.Download With {.Path = path, .DeleteAfterDownload = False}.GetLink()
+        Return lnkd
+    End Function
+
+    Shared Function ForwardEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Attachs As Boolean, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+        If dm Is Nothing Then dm = New DataManager()
+        Dim mb As Limilabs.Mail.MailBuilder
+        If Mode = cns.global.FienMailsTXCreate Then
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+            Else
+                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+            End If
+
+            mb = New Limilabs.Mail.MailBuilder()
+            mb.Html = html
+            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+            If Attachs Then
+                Dim td As DataTable = dm.DataTable(String.Format(cns.global.fienMailsTXSelectByMessageId, MessageId))
+                For Each row As DataRow In td.Rows
+                    mb.AddAttachment(IO.File.ReadAllBytes(row(cns.global.tFilepath))).FileName = row(cns.global.tFilename).ToString()
+                Next
+            End If
+        Else
+            Dim fwd As Limilabs.Mail.ForwardBuilder = getOriginalMail(EmailAccount, MessageId, dm).Forward
+            fwd.Html = Body.ToString()
+            fwd.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            fwd.IncludeAttachments = Attachs
+            mb = fwd.Forward(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
+            mb.To.Clear()
+
+        End If
+
+        If [To].Contains(";") Then
+            Dim ary As String() = [To].Split(";")
+            For Each ts As String In ary
+                If Not Util.IsBlank(Trim(ts)) Then mb.To.Add(New Limilabs.Mail.Headers.MailBox(ts))
+            Next
+        Else
+            mb.To.Add(New Limilabs.Mail.Headers.MailBox([To]))
+        End If
+
+        If Not Util.IsBlank(CC) Then
+            If CC.HasItems(";") Then
+                For Each st As String In CC.GetItems(";")
+                    If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
+                Next
+            Else
+                mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
+            End If
+        End If
+        If Not IsDBNull(Attachments) Then
+            Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
+            For Each obj In atts
+                If Not obj Is Nothing Then
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
+                End If
+            Next
+        End If
+        Dim message As Limilabs.Mail.IMail = mb.Create()
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        Using smtp As New Limilabs.Client.SMTP.Smtp()
+            If EmailAccount.UseSTARTTLS Then
+                smtp.Connect(EmailAccount.SMTPHost)
+                AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
+                smtp.StartTLS()
+            Else
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, EmailAccount.UseSSL)
+            End If
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                smtp.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                smtp.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim status As Limilabs.Client.SMTP.SendMessageResult = smtp.SendMessage(message)
+            If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
+                If Mode = cns.global.FienMailsTXCreate Then
+                    Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
+                    Dim messageId As String = message.MessageID
+                    Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
+                    Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
+                End If
+            End If
+            smtp.Close()
+        End Using
+        Return True
+    End Function
+
+    Private Shared Function getOriginalMail(EmailAccount As EmailAccount, MessageId As String, DM As DataManager) As Limilabs.Mail.IMail
+        Dim retMail As Limilabs.Mail.IMail = Nothing
+
+        Using imap As New Limilabs.Client.IMAP.Imap()
+            imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
+            If EmailAccount.AuthTypeId = cns.global.gBasic Then
+                imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
+            Else
+                Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
+                imap.LoginOAUTH2(EmailAccount.UserName, token)
+            End If
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageId & cns.global.FienMailsTXSuffix
+            Dim td As DataTable = DM.DataTable(String.Format(strQuery))
+            For Each row As DataRow In td.Rows
+                Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
+                imap.Select(InboxFolder)
+                Dim mb As New Limilabs.Mail.MailBuilder()
+                retMail = mb.CreateFromEml(imap.GetMessageByUID(row("uid")))
+                imap.Close()
+            Next
+        End Using
+        Return retMail
+    End Function
+
+    Private Shared Sub SslValidation(sender As Object, e As Limilabs.Client.ServerCertificateValidateEventArgs)
+        Dim subjectName As String = e.Certificate.Subject
+        If (e.SslPolicyErrors And Not (Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch Or Net.Security.SslPolicyErrors.RemoteCertificateChainErrors)) = 0 Then
+            e.IsValid = True
+        Else
+            e.IsValid = False
+        End If
+    End Sub
+
+
+End Class
