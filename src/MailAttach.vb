@@ -3,6 +3,11 @@ Public Class MailAttach
     ''' Friend, so only code in this assembly can set the content.
     ''' </summary>
     Friend _bytes As Byte()
+    Friend WriteOnly Property Data As Byte()
+        Set(value As Byte())
+            _bytes = value
+        End Set
+    End Property
     ''' <summary>
     ''' Returns an empty string, not Nothing, when no bytes are held.
     ''' </summary>

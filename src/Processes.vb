@@ -415,12 +415,12 @@ Public Class Processes
     Public Shared Function SetUserMailAccount(ByVal Entity As OBRIVIA.Objects.EntityObject, ByVal Ret As OBRIVIA.Processing.ProcessManager.ProcessHelper, ByVal Account As String, ByVal MailPassword As String, ByVal PopImapHost As String, ByVal PopImapPort As Integer, ByVal SMTPHost As String, ByVal SMTPPort As Integer, ByVal UserName As String, ByVal UseSSL As Boolean, ByVal UseTLS As Boolean, ByVal UseSTARTTLS As Boolean, ByVal VisibleName As String, ByVal MailAuthId As String, Optional ByVal MailAccountEndpoint As Object = "") As Boolean
         Try
             Dim AuthMail As New Processes.AuthMail
-            Dim UserEntity As New OBRIVIA.Objects.EntityObject("cMailUsers", String.Format("UserId = unref_field(CU.UserId)", Ret.ConfToken.UserSecurity.UserId), Ret.ConfToken)
+            Dim UserEntity As New OBRIVIA.Objects.EntityObject("cMailUsers", String.Format("UserId = '{0}'", Ret.ConfToken.UserSecurity.UserId), Ret.ConfToken)
             Dim MailUser As OBRIVIA.Objects.EntityObject
             If Util.IsBlank(UserEntity("MailAccountId")) Then
                 MailUser = New OBRIVIA.Objects.EntityObject("sEmailAccounts", Entity.ConfToken)
             Else
-                MailUser = New OBRIVIA.Objects.EntityObject("sEmailAccounts", "MailAccountId = unref_field(" & UserEntity("MailAccountId") & "'", Entity.ConfToken)
+                MailUser = New OBRIVIA.Objects.EntityObject("sEmailAccounts", "MailAccountId = '" & UserEntity("MailAccountId") & "'", Entity.ConfToken)
             End If
             MailUser("SourceAccount") = Account
             MailUser("MailPassword") = MailPassword

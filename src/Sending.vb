@@ -6,7 +6,7 @@ Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Processing
 
 Public Class Sending
-    Shared Function SendEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+    Shared Function SendEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
         If dm Is Nothing Then dm = New DataManager()
         Dim mb = New Limilabs.Mail.MailBuilder()
         mb.Html = "<p>" & Body.ToString() & "</p>"
@@ -23,8 +23,8 @@ Public Class Sending
         End If
 
         If Not Util.IsBlank(CC) Then
-            If CC.HasItems(";") Then
-                For Each st As String In CC.GetItems(";")
+            If CStr(CC).HasItems(";") Then
+                For Each st As String In CStr(CC).GetItems(";")
                     If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
                 Next
             Else
@@ -35,7 +35,7 @@ Public Class Sending
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
-                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("base64,") + 7))
                     mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
                 End If
             Next
@@ -70,7 +70,7 @@ Public Class Sending
         Return True
     End Function
 
-    Shared Function ReplyEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+    Shared Function ReplyEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
@@ -104,8 +104,8 @@ Public Class Sending
         End If
 
         If Not Util.IsBlank(CC) Then
-            If CC.HasItems(";") Then
-                For Each st As String In CC.GetItems(";")
+            If CStr(CC).HasItems(";") Then
+                For Each st As String In CStr(CC).GetItems(";")
                     If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
                 Next
             Else
@@ -116,7 +116,7 @@ Public Class Sending
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
-                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("base64,") + 7))
                     mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
                 End If
             Next
@@ -141,7 +141,7 @@ Public Class Sending
             If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
                 If Mode = cns.global.FienMailsTXCreate Then
                     Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
-                    Dim messageId As String = message.MessageID
+                    messageId = message.MessageID
                     Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
                     Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
                 End If
@@ -151,7 +151,7 @@ Public Class Sending
         Return True
     End Function
 
-    Shared Function ReplyAllEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, ToAll As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+    Shared Function ReplyAllEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, ToAll As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
@@ -185,8 +185,8 @@ Public Class Sending
             mb.To.Add(New Limilabs.Mail.Headers.MailBox(ToAll))
         End If
         If Not Util.IsBlank(CC) Then
-            If CC.HasItems(";") Then
-                For Each st As String In CC.GetItems(";")
+            If CStr(CC).HasItems(";") Then
+                For Each st As String In CStr(CC).GetItems(";")
                     If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
                 Next
             Else
@@ -197,7 +197,7 @@ Public Class Sending
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
-                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("base64,") + 7))
                     mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
                 End If
             Next
@@ -222,7 +222,7 @@ Public Class Sending
             If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
                 If Mode = cns.global.FienMailsTXCreate Then
                     Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
-                    Dim messageId As String = message.MessageID
+                    messageId = message.MessageID
                     Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
                     Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
                 End If
@@ -365,7 +365,7 @@ Public Class Sending
         Return lnkd
     End Function
 
-    Shared Function ForwardEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Attachs As Boolean, Optional CC = Nothing, Optional Body = Nothing, Optional Attachments = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
+    Shared Function ForwardEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Attachs As Boolean, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
@@ -407,8 +407,8 @@ Public Class Sending
         End If
 
         If Not Util.IsBlank(CC) Then
-            If CC.HasItems(";") Then
-                For Each st As String In CC.GetItems(";")
+            If CStr(CC).HasItems(";") Then
+                For Each st As String In CStr(CC).GetItems(";")
                     If Not Util.IsBlank(Trim(st)) Then mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(st))
                 Next
             Else
@@ -419,7 +419,7 @@ Public Class Sending
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
-                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("filedata") + 7))
+                    Dim bytes() As Byte = Convert.FromBase64String(obj("filedata").ToString().Substring(obj("filedata").ToString().IndexOf("base64,") + 7))
                     mb.AddAttachment(bytes).FileName = obj("filename").ToString() & obj("filetype").ToString()
                 End If
             Next
@@ -444,7 +444,7 @@ Public Class Sending
             If status.Status = Limilabs.Client.SMTP.SendMessageStatus.Success Then
                 If Mode = cns.global.FienMailsTXCreate Then
                     Dim maxValue = dm.GetValue(String.Format(cns.global.maxMailId, EmailAccount.MailAccountId))
-                    Dim messageId As String = message.MessageID
+                    messageId = message.MessageID
                     Reception.DownloadEmail(EmailAccount, message.MessageID, maxValue, Ret.ConfToken.UserSecurity.UserId, ObjectName, dm, message, messageId)
                     Reception.LinkEmail(messageId, ObjectName, ObjectId, cns.global.gcreateObject, dm)
                 End If
