@@ -6,8 +6,9 @@
 '
 ' Arguments fill the parameters in order, or by name. Parameters the platform fills itself come from
 ' the session: the ProcessHelper (Ret), the user's EmailAccount, the entity (a new sEmailAccounts row
-' unless --entity names one), the ConfToken and a DataManager. An optional Object parameter left out
-' or empty travels as DBNull, as the platform sends an empty form field. Lists take ";"-separated
+' unless --entity names one), the ConfToken and a DataManager. In a form's process (one taking Ret)
+' an optional Object parameter left out or empty travels as DBNull, as the platform sends an empty
+' form field; elsewhere it keeps its default. Lists take ";"-separated
 ' values (file paths for attachments).
 Imports System.Collections
 Imports System.Net.Mail
@@ -111,6 +112,7 @@ Module Program
             given(position) = v
         Next
         Dim callArgs(ps.Length - 1) As Object
+        Dim isForm = ps.Any(Function(p) FromSession(p.ParameterType) AndAlso p.ParameterType.Name.StartsWith("ProcessHelper"))
         For i = 0 To ps.Length - 1
             Dim t = ps(i).ParameterType
             If t.IsByRef Then t = t.GetElementType()
@@ -123,7 +125,7 @@ Module Program
                     Return Nothing
                 End Try
             ElseIf ps(i).IsOptional Then
-                callArgs(i) = If(t Is GetType(Object), DBNull.Value, ps(i).DefaultValue)
+                callArgs(i) = If(t Is GetType(Object) AndAlso isForm, DBNull.Value, ps(i).DefaultValue)
             ElseIf t.IsValueType OrElse t Is GetType(String) Then
                 Return Nothing
             End If
