@@ -8,6 +8,44 @@ Public Class MailboxTests
             New BaseCollection From {{"id", Id}, {"a", AccountId}, {"f", Folder}, {"s", Subject}, {"d", MailDate}, {"seen", Seen}, {"from", From}, {"uid", Uid}})
     End Sub
 
+    Private Shared Function Account() As OBRIVIA.Security.EmailAccount
+        Return GlobalVars.ConfToken.UserSecurity.EmailAccountSettings
+    End Function
+
+    Private Shared Function P(ParamArray NameValues As Object()) As BaseCollection
+        Dim c As New BaseCollection
+        For i = 0 To NameValues.Length - 1 Step 2
+            c(NameValues(i)) = NameValues(i + 1)
+        Next
+        Return c
+    End Function
+
+    Private Shared Function NewTag() As String
+        Return "Test-" & Guid.NewGuid().ToString("N")
+    End Function
+
+    ''' <summary>Appends an unseen message (HTML with inline image logo@test, file report.txt) to the IMAP user's INBOX; Tag is its subject and gives its Message-ID. Its UID.</summary>
+    Private Shared Function Put(Tag As String) As Long
+        Dim body As New MimeKit.BodyBuilder With {.HtmlBody = "<p>Logo: <img src=""cid:logo@test""></p>"}
+        body.LinkedResources.Add("logo.png", {1, 2, 3}, New MimeKit.ContentType("image", "png")).ContentId = "logo@test"
+        body.Attachments.Add("report.txt", Text.Encoding.UTF8.GetBytes("Weekly report"))
+        Dim m As New MimeKit.MimeMessage With {.Subject = Tag, .MessageId = Tag & "@obrivia.test", .Date = DateTimeOffset.Now, .Body = body.ToMessageBody()}
+        m.From.Add(New MimeKit.MailboxAddress("Bob", "bob@partner.example"))
+        m.To.Add(New MimeKit.MailboxAddress("Demo", Setting("MAIL_USER")))
+        Using c As New MailKit.Net.Imap.ImapClient()
+            c.Connect(Setting("MAIL_HOST"), CInt(Setting("IMAP_PORT")), MailKit.Security.SecureSocketOptions.None)
+            c.Authenticate(Setting("MAIL_USER"), Setting("MAIL_PASSWORD"))
+            Return c.Inbox.Append(New MailKit.AppendRequest(m)).Value.Id
+        End Using
+    End Function
+
+    ''' <summary>Puts a message into INBOX and stores it with SyncDownloadMails; its stored id.</summary>
+    Private Shared Function Stored(Tag As String) As String
+        Dim uid = Put(Tag)
+        Reception.SyncDownloadMails(Account, "INBOX", New List(Of Long) From {uid}, 50, "demo")
+        Return Sql("SELECT MessageId FROM Emails WHERE Uid = @u AND ImapFolder = @f", P("u", uid, "f", "INBOX"))
+    End Function
+
     <Fact>
     Public Sub GetConfigObj_ReadsTheObjectsMailSettings()
         SignIn()
@@ -72,5 +110,131 @@ Public Class MailboxTests
         ret = NewRet()
         Assert.False(Reception.TestGetUnreadMails(Nothing, Sql("SELECT MailAccountId FROM sEmailAccounts"), ret))
         Assert.NotNull(ret.LastException)
+    End Sub
+
+    <Fact>
+    Public Sub SetFolders_FillsTheMailboxDropdown()
+        SignIn()
+        Dim ret = NewRet()
+        Assert.Null(Processes.SetFolders(Nothing, ret))
+        Assert.False(ret.Success)
+        CreateAccount()
+        ret = NewRet()
+        Dim action = Assert.Single(Processes.SetFolders(Nothing, ret))
+        Assert.True(ret.Success)
+        Assert.Equal("Buzon", action.PropertyName)
+        Assert.Contains(action.newSqlItems, Function(i) i("TablePK") = "INBOX" AndAlso i("TableDS") = "INBOX")
+        Assert.Contains(action.newSqlItems, Function(i) i("TablePK") = "Projects/Alpha")
+    End Sub
+
+    <Fact>
+    Public Sub NewFolder_RegistersTheParentFirst()
+        SignIn()
+        Dim id = CreateAccount()
+        Assert.True(Processes.NewFolder(Nothing, NewRet(), "Projects/Alpha"))
+        Assert.Equal("Projects;Alpha<Projects", CStr(Sql("SELECT string_agg(TableDS || COALESCE('<' || ParentId, ''), ';' ORDER BY TablePK) FROM FFLDRS WHERE MailAccountId = @a", P("a", id))))
+        Assert.True(Processes.NewFolder(Nothing, NewRet(), "No such folder"))
+        Assert.Equal(2L, Sql("SELECT COUNT(*) FROM FFLDRS"))
+    End Sub
+
+    <Fact>
+    Public Sub ListFolders_ReadsImapFirstThenTheDatabase()
+        SignIn()
+        Dim id = CreateAccount()
+        Dim first = Reception.ListFolders(Account)
+        Assert.Contains(first, Function(f) f.IsInbox AndAlso f.ImapName = "INBOX")
+        Assert.Contains(first, Function(f) f.ImapName = "Sent")
+        Assert.Equal(True, Sql("SELECT IsSent FROM MailFolders WHERE MailAccountId = @a AND ImapFolder = @f", P("a", id, "f", "Sent")))
+        Sql("INSERT INTO MailFolders (MailAccountId, ImapFolder, FolderId, Parent) VALUES (@a, @f, @n, @p)", P("a", id, "f", "INBOX/Later", "n", "Later", "p", "INBOX"))
+        Dim inbox = Reception.ListFolders(Account).Single(Function(f) f.IsInbox)
+        Assert.Contains(inbox.Folders, Function(f) f.Name = "Later")
+    End Sub
+
+    <Fact>
+    Public Sub DownloadMails_StopsAtTheLicence_SyncDownloadMailsStoresTheUids()
+        SignIn()
+        Dim id = CreateAccount()
+        Dim ex = Assert.Throws(Of ArgumentException)(Function() Reception.DownloadMails(Account, "INBOX"))
+        Assert.StartsWith("Imap component is invalid, status=", ex.Message)
+        Sql("INSERT INTO MailFolders (MailAccountId, ImapFolder, Sync) VALUES (@a, @f, true)", P("a", id, "f", "INBOX"))
+        Dim tag = NewTag()
+        Dim uid = Put(tag)
+        Assert.True(Reception.SyncDownloadMails(Account, "INBOX", New List(Of Long) From {uid}, 50, "demo"))
+        Assert.Equal(tag, CStr(Sql("SELECT Subject FROM Emails WHERE MailAccountId = @a AND Uid = @u AND HasAttachments AND NOT Seen AND FromAddress = @f", P("a", id, "u", uid, "f", "bob@partner.example"))))
+        Assert.Equal(True, Sql("SELECT LastSync IS NOT NULL AND NOT Sync AND NOT SyncError FROM MailFolders WHERE MailAccountId = @a", P("a", id)))
+        Dim push = ObriVia.SignalR.Events.EventSender.Fired.Last()
+        Assert.Equal(("demo", "InboxChange", "INBOX"), (push.Key, push.Value.masterIdentity, push.Value.detailIdentity))
+        Assert.Equal(True, push.Value.sender("SyncResult"))
+    End Sub
+
+    <Fact>
+    Public Sub ListEmails_StopsAtTheLicenceCheck()
+        SignIn()
+        CreateAccount()
+        Dim ex = Assert.Throws(Of ArgumentException)(Function() Reception.ListEmails(Account))
+        Assert.StartsWith("Imap component is invalid, status=", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub GetEmail_ReadsFromTheServerOrTheDatabase()
+        SignIn()
+        CreateAccount()
+        Dim tag = NewTag()
+        Dim id = Stored(tag)
+        Dim mail = Reception.GetEmail(Account, id, "Server")
+        Assert.Equal(tag, mail.Subject)
+        Assert.True(mail.Seen)
+        Assert.Equal("AQID", Assert.Single(mail.Images).B64)
+        Assert.Equal("report.txt", Assert.Single(mail.Attachments).SafeFileName)
+        Assert.Equal(True, Sql("SELECT Seen FROM Emails WHERE MessageId = @id", P("id", id)))
+
+        Dim file = IO.Path.Combine(Setting("OBRIVIA_DATA"), id & ".png")
+        IO.File.WriteAllBytes(file, {4, 5, 6})
+        Sql("INSERT INTO EmailAttachments (MessageId, AttachmentId, SafeFileName, ContentType, Path, Size, IsImage) VALUES (@id, @n, @n, @t, @p, 3, true)", P("id", id, "n", "logo", "t", "image/png", "p", file))
+        mail = Reception.GetEmail(Account, id, "SQL")
+        Assert.Equal(tag, mail.Subject)
+        Assert.Equal("BAUG", Assert.Single(mail.Images).B64)
+    End Sub
+
+    <Fact>
+    Public Sub MarkMessageSeen_SetsTheStoredOrTheImapFlag()
+        SignIn()
+        Dim id = CreateAccount()
+        StoreMail("m1", id, "one", Date.Now, False)
+        Reception.MarkMessageSeen(Account, "m1", "SQL")
+        Assert.Equal(True, Sql("SELECT Seen FROM Emails WHERE MessageId = @id", P("id", "m1")))
+
+        Dim tag = NewTag()
+        Dim uid = Put(tag)
+        Reception.MarkMessageSeen(Account, tag & "@obrivia.test", "Server")
+        Using imap As New Limilabs.Client.IMAP.Imap()
+            imap.Connect(Setting("MAIL_HOST"), CInt(Setting("IMAP_PORT")), False)
+            imap.UseBestLogin(Setting("MAIL_USER"), Setting("MAIL_PASSWORD"))
+            imap.SelectInbox()
+            Assert.Contains(imap.GetFlagsByUID(uid), Function(f) f.Name = "\Seen")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LinkEmails_StoresFilesAndLinksBothMails()
+        SignIn()
+        CreateAccount()
+        Dim ids = {Stored(NewTag()), Stored(NewTag())}
+        Dim ret = NewRet()
+        Assert.True(Processes.LinkEmails(Nothing, ret, String.Join("|", ids), "Customers", "C001", "INBOX"))
+        For Each id In ids
+            Dim folder = IO.Path.Combine(Setting("OBRIVIA_DATA"), "Mails", "Customers", id)
+            Assert.True(IO.File.Exists(IO.Path.Combine(folder, "logo@test.png")))
+            Assert.True(IO.File.Exists(IO.Path.Combine(folder, "report.txt")))
+            Assert.Equal(2L, Sql("SELECT COUNT(*) FROM EmailAttachments WHERE MessageId = @id AND Path LIKE @f || '%'", P("id", id, "f", folder)))
+            Assert.Equal(True, Sql("SELECT e.IsLinked FROM Emails e JOIN EmailLinks l USING (MessageId) WHERE MessageId = @id AND ObjectName = @o AND ObjectId = @k", P("id", id, "o", "Customers", "k", "C001")))
+        Next
+
+        ret = NewRet()
+        Assert.False(Processes.LinkEmails(Nothing, ret, ids(0), "Customers", "C999", "INBOX"))
+        Assert.Equal("Imposible vincular a este objeto", ret.LastException.Message)
+        ret = NewRet()
+        Assert.True(Processes.LinkEmails(Nothing, ret, "", "Customers", "C001", "INBOX"))
+        Assert.NotNull(ret.WarningMessage)
     End Sub
 End Class
