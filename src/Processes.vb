@@ -580,7 +580,7 @@ Public Class Processes
         If Config.AppSettings.Contains("WEBMAILPATH") AndAlso Not Util.IsBlank(Config.AppSettings("WEBMAILPATH").Value) Then
             Return Config.AppSettings("WEBMAILPATH").Value
         Else
-            Return OBRIVIA.Web.HttpContextManager.Current.Request.Url.GetLeftPart(UriPartial.Authority) & IIf(OBRIVIA.Web.HttpContextManager.Current.Request.ApplicationPath = "/", "", OBRIVIA.Web.HttpContextManager.Current.Request.ApplicationPath).ToString()
+            Return OBRIVIA.Web.HttpContextManager.Current.Request.Url.GetLeftPart(UriPartial.Authority) & IIf(OBRIVIA.Web.HttpContextManager.Current.Request.ApplicationPath = "/", "", OBRIVIA.Web.HttpContextManager.Current.Request.ApplicationPath).ToString() & "/"
         End If
     End Function
     Public Shared Function refreshMailToken(ByVal MailAccountId As String, ByVal Ret As OBRIVIA.Processing.ProcessManager.ProcessHelper) As Boolean
