@@ -104,6 +104,8 @@ Module Program
             If named >= 0 Then
                 given(named) = v.Substring(eq + 1)
                 Continue For
+            ElseIf eq > 0 AndAlso Text.RegularExpressions.Regex.IsMatch(v.Substring(0, eq), "^\w+$") Then
+                Return Nothing
             End If
             While position < ps.Length AndAlso (FromSession(ps(position).ParameterType) OrElse given(position) IsNot Nothing)
                 position += 1

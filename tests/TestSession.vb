@@ -57,7 +57,7 @@ Public Module TestSession
     ''' <summary>The raw text of the first message that the SMTP stand-in delivered containing Text.</summary>
     Public Function Delivered(Text As String) As String
         For attempt = 1 To 50
-            For Each f In IO.Directory.GetFiles(IO.Path.Combine(Setting("MAILDIR"), "new"))
+            For Each f In IO.Directory.GetFiles(Setting("MAILDIR"), "*", IO.SearchOption.AllDirectories).Where(Function(x) {"new", "cur"}.Contains(IO.Path.GetFileName(IO.Path.GetDirectoryName(x))))
                 Dim raw = IO.File.ReadAllText(f)
                 If raw.Contains(Text) Then Return raw
             Next
