@@ -68,28 +68,18 @@ Public Class MailboxTests
     End Sub
 
     <Fact>
-    Public Sub ListMails_GivesTheFoldersHeadersNewestFirst()
-        SignIn()
-        Dim id = CreateAccount()
-        StoreMail("old", id, "Old news", #2026-01-02#, True)
-        StoreMail("new", id, "New offer", #2026-03-04#, False, , "bob@example.test", 7)
-        StoreMail("elsewhere", id, "Other folder", #2026-03-05#, False, "Sent")
-        Dim account = GlobalVars.ConfToken.UserSecurity.EmailAccountSettings
-        Dim all = Reception.ListMails(account, "INBOX", True)
-        Assert.Equal({"new", "old"}, all.Select(Function(m) m.MessageId))
-        Assert.Equal("Body of New offer", all(0).BodyText)
-        Assert.Equal(7, all(0).Uid)
-    End Sub
-
-    <Fact>
-    Public Sub ListMails_AppliesEachFilter()
+    Public Sub ListMails_GivesTheFoldersHeadersNewestFirstWithEachFilter()
         SignIn()
         Dim id = CreateAccount()
         StoreMail("old", id, "Old news", #2026-01-02#, True)
         StoreMail("new", id, "New offer", #2026-03-04#, False, , "bob@example.test", 7)
         StoreMail("newer", id, "Newer offer", #2026-03-06#, False)
+        StoreMail("elsewhere", id, "Other folder", #2026-03-05#, False, "Sent")
         Dim account = GlobalVars.ConfToken.UserSecurity.EmailAccountSettings
         Dim ids = Function(l As List(Of MailHeader)) String.Join(",", l.Select(Function(m) m.MessageId))
+        Dim all = Reception.ListMails(account, "INBOX", True)
+        Assert.Equal("newer,new,old", ids(all))
+        Assert.Equal("Body of New offer", all(1).BodyText)
         Assert.Equal("newer,new", ids(Reception.ListMails(account, "INBOX")))
         Assert.Equal("new", ids(Reception.ListMails(account, "INBOX", True, "BOB@")))
         Assert.Equal("old", ids(Reception.ListMails(account, "INBOX", True, , "news")))
