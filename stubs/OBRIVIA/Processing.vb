@@ -58,7 +58,7 @@ Namespace OBRIVIA.Exceptions
     End Class
 End Namespace
 
-Namespace ObriVia.SignalR.Events
+Namespace OBRIVIA.SignalR.Events
     Public Class EventHelper
         Public Enum eEventClass
             Push
