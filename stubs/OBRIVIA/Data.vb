@@ -36,12 +36,16 @@ Namespace OBRIVIA.Data
             End Get
         End Property
 
-        Private Function Command(ByVal Sql As String, ByVal Params As IEnumerable(Of KeyValuePair(Of String, Object))) As NpgsqlCommand
+        Private Function Connection() As NpgsqlConnection
             If _connection Is Nothing Then
                 _connection = New NpgsqlConnection(Environment.GetEnvironmentVariable("OBRIVIA_DB"))
                 _connection.Open()
             End If
-            Dim cmd As New NpgsqlCommand(Sql, _connection, _transaction) With {.CommandTimeout = Timeout}
+            Return _connection
+        End Function
+
+        Private Function Command(ByVal Sql As String, ByVal Params As IEnumerable(Of KeyValuePair(Of String, Object))) As NpgsqlCommand
+            Dim cmd As New NpgsqlCommand(Sql, Connection(), _transaction) With {.CommandTimeout = Timeout}
             If Params IsNot Nothing Then
                 For Each p In Params
                     cmd.Parameters.Add(ToParameter(p.Key, p.Value))
@@ -133,8 +137,7 @@ Namespace OBRIVIA.Data
         End Function
 
         Public Sub BeginTrans()
-            Command("SELECT 1", Nothing).Dispose()
-            _transaction = _connection.BeginTransaction()
+            _transaction = Connection().BeginTransaction()
         End Sub
 
         Public Sub CommitTrans()
