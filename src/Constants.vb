@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Names, SQL and texts of the module, shared by Reception, Processes and Mail. The SQL parts are
-''' completed by the callers (values appended, or {0}/{1} filled by String.Format).
+''' completed by the callers (values appended, {0}/{1} filled by String.Format, or @names given as
+''' parameters).
 ''' </summary>
 Public Module MailConstants
     Public Const DB_TYPE As DataBaseConnection = DataBaseConnection.DefaultConnection
@@ -38,6 +39,8 @@ Public Module MailConstants
     Public Const idmsg_MailAccountNotFound As String = "Mail account not found."
     Public Const idmsg_MailAuthorizationRequired As String = "The mail account must be authorized again."
     Public Const idmsg_MailConnectionSuccess As String = "Mail connection succeeded."
+    Public Const idmsg_MailNotFound As String = "The mail is no longer on the server."
+    Public Const idmsg_AttachmentNotFound As String = "The mail has no attachment of this name."
 
     ' Columns of the mail tables, also the parameter names of their procedures.
     Public Const idkey_error As String = "error"
@@ -168,16 +171,15 @@ Namespace cns
         Public Const Deletes As String = "EmailUnlink"
         Public Const DeleteByMessageId As String = "EmailDelete"
         Public Const maxMailId As String = "SELECT MAX(Uid) FROM Emails WHERE MailAccountId = '{0}'"
-        Public Const mailsRootPath As String = "SELECT MailPath FROM createdEntities WHERE Name = '{0}'"
-        Public Const FienMailsTXSuffix As String = "'"
-        Public Const FienMailsTXCount As String = "SELECT COUNT(*) FROM EmailLinks WHERE MessageId = '"
-        Public Const FienMailsTXDelete As String = "DELETE FROM Emails WHERE MessageId = '"
-        Public Const FienMailsTXDeleteMessageId As String = "DELETE FROM Emails WHERE MessageId = '{0}'"
-        Public Const FienMailsTXView As String = "SELECT BodyHtml FROM Emails WHERE MessageId = '"
-        Public Const FienMailsTXViewWhere As String = "SELECT 'From: ' || COALESCE(FromName || ' &lt;' || FromAddress || '&gt;', FromAddress, '') || '<br/>Date: ' || COALESCE(to_char(MailDate, 'YYYY-MM-DD HH24:MI'), '') || '<br/>Subject: ' || Subject FROM Emails WHERE MessageId = '"
-        Public Const fienMailsTXSelectAttributes As String = "SELECT Uid, ImapFolder FROM Emails WHERE MessageId = '"
-        Public Const fienMailsTXSelectAttributePath As String = "SELECT Path FROM EmailAttachments WHERE MessageId = '{0}' AND SafeFileName = '{1}'"
-        Public Const fienMailsTXSelectByMessageId As String = "SELECT * FROM EmailAttachments WHERE MessageId = '{0}' AND NOT IsImage"
+        Public Const mailsRootPath As String = "SELECT MailPath FROM createdEntities WHERE Name = @Name"
+        Public Const FienMailsTXCount As String = "SELECT COUNT(*) FROM EmailLinks WHERE MessageId = @MessageId"
+        Public Const FienMailsTXDelete As String = "DELETE FROM Emails WHERE MessageId = @MessageId"
+        Public Const FienMailsTXDeleteMessageId As String = "DELETE FROM Emails WHERE MessageId = @MessageId"
+        Public Const FienMailsTXView As String = "SELECT BodyHtml FROM Emails WHERE MessageId = @MessageId"
+        Public Const FienMailsTXViewWhere As String = "SELECT 'From: ' || COALESCE(FromName || ' &lt;' || FromAddress || '&gt;', FromAddress, '') || '<br/>Date: ' || COALESCE(to_char(MailDate, 'YYYY-MM-DD HH24:MI'), '') || '<br/>Subject: ' || Subject FROM Emails WHERE MessageId = @MessageId"
+        Public Const fienMailsTXSelectAttributes As String = "SELECT Uid, ImapFolder FROM Emails WHERE MessageId = @MessageId"
+        Public Const fienMailsTXSelectAttributePath As String = "SELECT Path FROM EmailAttachments WHERE MessageId = @MessageId AND SafeFileName = @SafeFileName"
+        Public Const fienMailsTXSelectByMessageId As String = "SELECT * FROM EmailAttachments WHERE MessageId = @MessageId AND NOT IsImage"
         ' A reply or forward: the new text, the original's header, then the original in a quote.
         Public Const mailQuoteNode As String = "<body[^>]*>"
         Public Const imgTagLeft As String = "<body><div>"

@@ -246,6 +246,7 @@ Public Class Mail
             Throw New LocalizedException(ex, "SendMail_ERR")
         Finally
             Mail.Dispose()
+            If Not ReportsList Is Nothing Then ReportsList.ForEach(Sub(a) a.Dispose())
         End Try
     End Function
 
@@ -277,7 +278,8 @@ Public Class Mail
                     Try
                         attchList.Add(New Attachment(doc))
                     Catch ex As Exception
-
+                        attchList.ForEach(Sub(a) a.Dispose())
+                        Throw New InvalidOperationException("Error al adjutnar documentos :" & doc, ex)
                     End Try
                 Next
             End If

@@ -18,6 +18,7 @@ Public Class MailItem
        ''' </summary>
        Public Sub New(itm As MailHeader)
            Me.MessageId = itm.MessageId
+           Me.Uid = itm.Uid
            Me.MailDate = itm.MailDate
            Me.Subject = itm.Subject
            Me.FromName = itm.FromName

@@ -182,9 +182,9 @@ Public Class Processes
                 ItemBC("isSelectable") = info.CanSelect
                 ItemBC("ParentId") = If(info.Parent Is Nothing, Nothing, info.Parent.Name)
                 If info.Parent IsNot Nothing Then
-                    ' The parent's TablePK is looked up with single quotes doubled. When the
+                    ' The parent's TablePK is looked up among this account's folders. When the
                     ' lookup yields 0, the parent is registered first by the recursive call.
-                    If dm.GetValue("select 1 from FFLDRS where TablePK = '" & info.Parent.Name.Replace("'", "''") & "'", Nothing) = 0 Then
+                    If dm.GetValue("select 1 from FFLDRS where MailAccountId = @MailAccountId and TablePK = @TablePK", New OBRIVIA.Utilities.General.BaseCollection From {{"MailAccountId", account.MailAccountId}, {"TablePK", info.Parent.Name}}) = 0 Then
                         If _f_NewFolder(account, infoList, info.Parent.Name, dm) Then
                             If Not dm.ExecuteStored("cpMailFolderUpd", ItemBC) Then
                                 Throw New Exception(dm.LastException.Message)
@@ -571,6 +571,7 @@ Public Class Processes
         Else
             oAuthMail.AuthSuccess = refreshMailToken(MailAccountId, UserId)
         End If
+        dm.Close()
         Return oAuthMail
 
     End Function
@@ -652,14 +653,16 @@ Public Class Processes
         Catch ex As Exception
             OBRIVIA.Exceptions.LocalizedException.ThrowLocalizedException(ex, OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Critical, Nothing)
             Return False
+        Finally
+            dm.Close()
         End Try
     End Function
     ''' <summary>
     ''' Returns the stored access token for the account's token type without checking its expiry.
     ''' </summary>
     Public Shared Function getMailToken(ByVal MailAccountId As String) As String
+        Dim dm As New OBRIVIA.Data.DataManager(DataBaseConnection.DefaultConnection, False, Nothing)
         Try
-            Dim dm As New OBRIVIA.Data.DataManager(DataBaseConnection.DefaultConnection, False, Nothing)
             Dim type As String = ""
             Dim dt As New DataTable
             Dim stParams As New OBRIVIA.Utilities.General.BaseCollection
@@ -674,6 +677,8 @@ Public Class Processes
         Catch ex As Exception
             OBRIVIA.Exceptions.LocalizedException.ThrowLocalizedException(ex, OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Critical, Nothing)
             Return False
+        Finally
+            dm.Close()
         End Try
     End Function
 
@@ -688,6 +693,7 @@ Public Class Processes
         Dim stParams As New OBRIVIA.Utilities.General.BaseCollection
         stParams.Add("MailAccountId", OBRIVIA.Web.GlobalVars.ConfToken.UserSecurity.EmailAccountSettings.MailAccountId)
         If dm.ExecuteStoredResult("cpMailUserGet", stParams, dt) Then
+            dm.Close()
             ' Fields stay Nothing when the procedure returns no row or fails; with several rows,
             ' the last one wins.
             For Each dr As DataRow In dt.Rows
@@ -703,6 +709,7 @@ Public Class Processes
             Next
             Return Ret
         Else
+            dm.Close()
             Return Ret
         End If
     End Function
@@ -713,6 +720,7 @@ Public Class Processes
         Dim stParams As New OBRIVIA.Utilities.General.BaseCollection
         stParams.Add("MailAccountId", MailAccountId)
         If dm.ExecuteStoredResult("cpMailUserGet", stParams, dt) Then
+            dm.Close()
             For Each dr As DataRow In dt.Rows
                 Ret.TenantId = dr("TenantId").ToString()
                 Ret.ClientId = dr("ClientId").ToString()
@@ -726,6 +734,7 @@ Public Class Processes
             Next
             Return Ret
         Else
+            dm.Close()
             Return Ret
         End If
     End Function

@@ -278,7 +278,8 @@ Public Class Reception
                         ' mail has been deleted from the server
                         imap.Close()
                         Sending.DeleteEmail(idkey_error, "the mail was not found in the original folder specified by obrivia",
-                                            EmailAccount, MessageId, idpro_server, Nothing)
+                                            EmailAccount, MessageId, idpro_server, dm)
+                        dm.Close()
                         Return Email
                     End If
                     Dim uid = uids(0)
@@ -286,7 +287,7 @@ Public Class Reception
                     dm.ExecuteSql(String.Concat(idsql_updateMessageSeenFlagInSQL, Replace(MessageId, "'", "''"), gSINGLEQUOTE))
                     InEmail = New MailBuilder().CreateFromEml(imap.GetMessageByUID(uid))
                     flags = imap.GetFlagsByUID(uid)
-                    Email = New MailItem(EmailFromEmail(InEmail, flags, EmailAccount.Account))
+                    Email = New MailItem(EmailFromEmail(InEmail, flags, EmailAccount.Account)) With {.Uid = uid}
                     imap.Close()
                 Next
             End Using
@@ -833,7 +834,7 @@ Public Class Reception
     Private Shared Function EmailFromEmail(ByVal InEmail As IMail, ByVal flags As List(Of Flag), ByVal accountName As String) As MailHeader
         Dim dm As New DataManager(gCoreName)
         Dim mailAtr = New MailHeader() With {.MessageId = InEmail.MessageID, .Subject = InEmail.Subject,
-                .BodyText = InEmail.Text, .MailDate = InEmail.Date.Value, .IsForward = InEmail.IsForward,
+                .BodyText = InEmail.Text, .MailDate = InEmail.Date.GetValueOrDefault(), .IsForward = InEmail.IsForward,
                 .IsReply = InEmail.IsReply, .Seen = False, .IsLink = False}
         mailAtr.HasAttachments = (InEmail.NonVisuals.Count > 0)
         mailAtr.BodyText = System.Text.RegularExpressions.Regex.Replace(mailAtr.BodyText, idregexp_NewLines, gsEMPTYSTRING,
@@ -928,11 +929,14 @@ Public Class Reception
                                      Optional ByVal dm As DataManager = Nothing) As Boolean
         ' IN CASE IT IS SQL MUST BE DOWNLOADED FROM THE SERVER
 
+        Dim ownDm As Boolean = dm Is Nothing
         If dm Is Nothing Then
             dm = New DataManager(gCoreName)
         End If
-        DownloadEmail(EmailAccount, MessageId, FolderId, UserId, Objectname, dm)
-        LinkEmail(MessageId, Objectname, ObjectId, FolderId, dm)
+        Dim StoredId As String = MessageId
+        DownloadEmail(EmailAccount, MessageId, FolderId, UserId, Objectname, dm, Nothing, StoredId)
+        LinkEmail(StoredId, Objectname, ObjectId, FolderId, dm)
+        If ownDm Then dm.Close()
         Return True
     End Function
 
@@ -968,6 +972,7 @@ Public Class Reception
         End If
         Dim aEmail As IMail = email
         Dim aMailItem = getFromServer(EmailAccount, MessageId, True, aEmail)
+        If aMailItem Is Nothing Then Throw New ArgumentException(idmsg_MailNotFound)
         If dm.GetValue(String.Format(idsql_emailExists, Replace(MessageId, "'", "''"))) > 0 Then
             If dm.GetValue(String.Format(idsql_attachemailExists, Replace(MessageId, "'", "''"))) = 0 Then
                 DownloadAttachments(dm, aMailItem, Objectname, MessageId)
@@ -1067,7 +1072,7 @@ Public Class Reception
 
 
             Dim counter As Integer = 0
-            Dim fileName = attach.AttachmentId
+            Dim fileName = IO.Path.GetFileName(attach.AttachmentId)
             extension = attach.ContentType.Substring(attach.ContentType.LastIndexOf(idmod_FOLDERSEPARATOR)).Replace(idmod_FOLDERSEPARATOR, idmod_IMAGEEXTENSION)
             name = fileName
             Dim namewithext = name
@@ -1097,8 +1102,8 @@ Public Class Reception
 
             Dim counter As Integer = 0
             Dim fileName = attach.SafeFileName
-            extension = fileName.Substring(fileName.LastIndexOf(idmod_IMAGEEXTENSION)).ToLower
-            name = regexObj.Replace(fileName.Substring(0, fileName.LastIndexOf(idmod_IMAGEEXTENSION)), gsEMPTYSTRING)
+            extension = IO.Path.GetExtension(fileName).ToLower
+            name = regexObj.Replace(IO.Path.GetFileNameWithoutExtension(fileName), gsEMPTYSTRING)
             Dim namewithext = name
             Dim bytes = Convert.FromBase64String(attach.B64)
             While System.IO.File.Exists(Folder & namewithext & extension)

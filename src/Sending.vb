@@ -9,7 +9,7 @@ Public Class Sending
     Shared Function SendEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
         If dm Is Nothing Then dm = New DataManager()
         Dim mb = New Limilabs.Mail.MailBuilder()
-        mb.Html = "<p>" & Body.ToString() & "</p>"
+        mb.Html = "<p>" & Convert.ToString(Body) & "</p>"
         mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
         mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
 
@@ -31,7 +31,7 @@ Public Class Sending
                 mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
             End If
         End If
-        If Not IsDBNull(Attachments) Then
+        If Not Util.IsBlank(Attachments) Then
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
@@ -44,7 +44,7 @@ Public Class Sending
         message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
-                smtp.Connect(EmailAccount.SMTPHost)
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
                 AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
                 smtp.StartTLS()
             Else
@@ -74,12 +74,12 @@ Public Class Sending
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
-            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
-            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView, New BaseCollection From {{"MessageId", MessageId}})
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere, New BaseCollection From {{"MessageId", MessageId}})
             If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
-                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
             Else
-                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+                html = cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
             End If
 
             mb = New Limilabs.Mail.MailBuilder()
@@ -88,7 +88,7 @@ Public Class Sending
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
         Else
             Dim reply As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
-            reply.Html = Body.ToString()
+            reply.Html = Convert.ToString(Body)
             reply.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb = reply.Reply(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             mb.To.Clear()
@@ -112,7 +112,7 @@ Public Class Sending
                 mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
             End If
         End If
-        If Not IsDBNull(Attachments) Then
+        If Not Util.IsBlank(Attachments) Then
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
@@ -125,7 +125,7 @@ Public Class Sending
         message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
-                smtp.Connect(EmailAccount.SMTPHost)
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
                 AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
                 smtp.StartTLS()
             Else
@@ -155,12 +155,12 @@ Public Class Sending
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
-            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
-            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView, New BaseCollection From {{"MessageId", MessageId}})
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere, New BaseCollection From {{"MessageId", MessageId}})
             If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
-                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
             Else
-                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+                html = cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
             End If
 
             mb = New Limilabs.Mail.MailBuilder()
@@ -169,7 +169,7 @@ Public Class Sending
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
         Else
             Dim replyAll As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
-            replyAll.Html = Body.ToString()
+            replyAll.Html = Convert.ToString(Body)
             replyAll.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb = replyAll.ReplyToAll(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             mb.To.Clear()
@@ -193,7 +193,7 @@ Public Class Sending
                 mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
             End If
         End If
-        If Not IsDBNull(Attachments) Then
+        If Not Util.IsBlank(Attachments) Then
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
@@ -206,7 +206,7 @@ Public Class Sending
         message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
-                smtp.Connect(EmailAccount.SMTPHost)
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
                 AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
                 smtp.StartTLS()
             Else
@@ -241,17 +241,17 @@ Public Class Sending
             bc.Item(cns.global.tSize) = ObjectName
             bc.Item(cns.global.tColId) = ObjectId
             If dm.ExecuteStored(cns.global.Deletes, bc) Then
-                If dm.GetValue(cns.global.FienMailsTXCount & MessageIds & cns.global.FienMailsTXSuffix) = 0 Then
-                    dm.ExecuteSql(cns.global.FienMailsTXDelete & MessageIds & cns.global.FienMailsTXSuffix)
+                If dm.GetValue(cns.global.FienMailsTXCount, New BaseCollection From {{"MessageId", MessageIds}}) = 0 Then
+                    dm.ExecuteSql(cns.global.FienMailsTXDelete, New BaseCollection From {{"MessageId", MessageIds}})
                     DeleteAttachments(dm, ObjectName, MessageIds)
                 End If
             End If
         Else
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageIds & cns.global.FienMailsTXSuffix
-            Dim td As DataTable = dm.DataTable(String.Format(strQuery))
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
+            Dim td As DataTable = dm.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageIds}})
             For Each row As DataRow In td.Rows
-                If dm.GetValue(cns.global.FienMailsTXCount & MessageIds & cns.global.FienMailsTXSuffix) > 0 Then
-                    Dim aff As Integer = dm.ExecuteSql(String.Format(cns.global.FienMailsTXDeleteMessageId, MessageIds))
+                If dm.GetValue(cns.global.FienMailsTXCount, New BaseCollection From {{"MessageId", MessageIds}}) > 0 Then
+                    Dim aff As Integer = dm.ExecuteSql(cns.global.FienMailsTXDeleteMessageId, New BaseCollection From {{"MessageId", MessageIds}})
                     If aff Then
                         DeleteMailImap(EmailAccount, row("uid"), row("imapfolder"), dm)
                     End If
@@ -293,7 +293,7 @@ Public Class Sending
     End Function
 
     Shared Function DeleteAttachments(dm As DataManager, ObjectName As String, MessageIds As String)
-        Dim mailPath As String = Convert.ToString(dm.GetValue(String.Format(cns.global.mailsRootPath, ObjectName)))
+        Dim mailPath As String = Convert.ToString(dm.GetValue(cns.global.mailsRootPath, New BaseCollection From {{"Name", ObjectName}}))
         If mailPath.EndsWith(cns.global.cbSlash) = False AndAlso mailPath.EndsWith(cns.global.cbBackSlash) = False Then
             If mailPath.Contains(cns.global.cbBackSlash) Then
                 mailPath = mailPath & cns.global.cbBackSlash
@@ -308,13 +308,14 @@ Public Class Sending
                 mailPath = cns.global.cbSlash & mailPath
             End If
         End If
+        Dim rootPath As String = IO.Path.GetFullPath(GlobalVars.ConfToken.MapMailPath(mailPath))
         If mailPath.Contains(cns.global.cbBackSlash) Then
             mailPath = mailPath & MessageIds & cns.global.cbBackSlash
         Else
             mailPath = mailPath & MessageIds & cns.global.cbSlash
         End If
-        mailPath = GlobalVars.ConfToken.MapMailPath(mailPath)
-        If System.IO.Directory.Exists(mailPath) Then
+        mailPath = IO.Path.GetFullPath(GlobalVars.ConfToken.MapMailPath(mailPath))
+        If System.IO.Directory.Exists(mailPath) AndAlso mailPath.StartsWith(rootPath) AndAlso mailPath.Length > rootPath.Length Then
             System.IO.Directory.Delete(mailPath, True)
         End If
         Return True
@@ -333,8 +334,8 @@ Public Class Sending
                 Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
                 imap.LoginOAUTH2(EmailAccount.UserName, token)
             End If
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageId & cns.global.FienMailsTXSuffix
-            Dim td As DataTable = dm.DataTable(String.Format(strQuery))
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
+            Dim td As DataTable = dm.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageId}})
             For Each row As DataRow In td.Rows
                 Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
                 imap.Select(InboxFolder)
@@ -350,9 +351,10 @@ Public Class Sending
                         Exit For
                     End If
                 Next
-                imap.Close()
             Next
+            imap.Close()
         End Using
+        If mailClientPath Is Nothing Then Throw New IO.FileNotFoundException(idmsg_AttachmentNotFound, SafeFileName)
         Dim lnkd = New Utilities.Download With {.Path = mailClientPath & SafeFileName, .DeleteAfterDownload = True}.GetLink()
         Return lnkd
 
@@ -360,7 +362,7 @@ Public Class Sending
 
     Shared Function DownloadAttachmentBD(MessageId As String, SafeFileName As String, Optional ByVal dm As DataManager = Nothing) As String
         If dm Is Nothing Then dm = New DataManager()
-        Dim path As String = Convert.ToString(dm.GetValue(String.Format(cns.global.fienMailsTXSelectAttributePath, MessageId, SafeFileName)))
+        Dim path As String = Convert.ToString(dm.GetValue(cns.global.fienMailsTXSelectAttributePath, New BaseCollection From {{"MessageId", MessageId}, {"SafeFileName", SafeFileName}}))
         Dim lnkd = New Utilities.Download With {.Path = path, .DeleteAfterDownload = False}.GetLink()
         Return lnkd
     End Function
@@ -369,12 +371,12 @@ Public Class Sending
         If dm Is Nothing Then dm = New DataManager()
         Dim mb As Limilabs.Mail.MailBuilder
         If Mode = cns.global.FienMailsTXCreate Then
-            Dim html As String = dm.GetValue(cns.global.FienMailsTXView & MessageId & cns.global.FienMailsTXSuffix)
-            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere & MessageId & cns.global.FienMailsTXSuffix)
+            Dim html As String = dm.GetValue(cns.global.FienMailsTXView, New BaseCollection From {{"MessageId", MessageId}})
+            Dim style As String = dm.GetValue(cns.global.FienMailsTXViewWhere, New BaseCollection From {{"MessageId", MessageId}})
             If System.Text.RegularExpressions.Regex.IsMatch(html, cns.global.mailQuoteNode) Then
-                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
+                html = System.Text.RegularExpressions.Regex.Replace(html, cns.global.mailQuoteNode, cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(cns.global.strBody, cns.global.strShortCut)
             Else
-                html = cns.global.imgTagLeft & Body.ToString() & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
+                html = cns.global.imgTagLeft & Convert.ToString(Body) & cns.global.imgTagCentralLeft & style & cns.global.imgTagRight & html & cns.global.strShortCut
             End If
 
             mb = New Limilabs.Mail.MailBuilder()
@@ -382,14 +384,14 @@ Public Class Sending
             mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             If Attachs Then
-                Dim td As DataTable = dm.DataTable(String.Format(cns.global.fienMailsTXSelectByMessageId, MessageId))
+                Dim td As DataTable = dm.DataTable(cns.global.fienMailsTXSelectByMessageId, New BaseCollection From {{"MessageId", MessageId}})
                 For Each row As DataRow In td.Rows
                     mb.AddAttachment(IO.File.ReadAllBytes(row(cns.global.tFilepath))).FileName = row(cns.global.tFilename).ToString()
                 Next
             End If
         Else
             Dim fwd As Limilabs.Mail.ForwardBuilder = getOriginalMail(EmailAccount, MessageId, dm).Forward
-            fwd.Html = Body.ToString()
+            fwd.Html = Convert.ToString(Body)
             fwd.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             fwd.IncludeAttachments = Attachs
             mb = fwd.Forward(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
@@ -415,7 +417,7 @@ Public Class Sending
                 mb.Cc.Add(New Limilabs.Mail.Headers.MailBox(CC))
             End If
         End If
-        If Not IsDBNull(Attachments) Then
+        If Not Util.IsBlank(Attachments) Then
             Dim atts As List(Of Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Object))(Attachments)
             For Each obj In atts
                 If Not obj Is Nothing Then
@@ -428,7 +430,7 @@ Public Class Sending
         message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
-                smtp.Connect(EmailAccount.SMTPHost)
+                smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
                 AddHandler smtp.ServerCertificateValidate, AddressOf SslValidation
                 smtp.StartTLS()
             Else
@@ -465,22 +467,22 @@ Public Class Sending
                 Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
                 imap.LoginOAUTH2(EmailAccount.UserName, token)
             End If
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes & MessageId & cns.global.FienMailsTXSuffix
-            Dim td As DataTable = DM.DataTable(String.Format(strQuery))
+            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
+            Dim td As DataTable = DM.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageId}})
             For Each row As DataRow In td.Rows
                 Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
                 imap.Select(InboxFolder)
                 Dim mb As New Limilabs.Mail.MailBuilder()
                 retMail = mb.CreateFromEml(imap.GetMessageByUID(row("uid")))
-                imap.Close()
             Next
+            imap.Close()
         End Using
         Return retMail
     End Function
 
     Private Shared Sub SslValidation(sender As Object, e As Limilabs.Client.ServerCertificateValidateEventArgs)
         Dim subjectName As String = e.Certificate.Subject
-        If (e.SslPolicyErrors And Not (Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch Or Net.Security.SslPolicyErrors.RemoteCertificateChainErrors)) = 0 Then
+        If e.SslPolicyErrors = Net.Security.SslPolicyErrors.None Then
             e.IsValid = True
         Else
             e.IsValid = False

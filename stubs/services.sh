@@ -1,6 +1,8 @@
 #!/usr/bin/env bash
 # Brings up local stand-ins for the services the mail module talks to, on 127.0.0.1 only:
-# PostgreSQL, an IMAP server (dovecot), an SMTP sink (aiosmtpd) and an OAuth token endpoint.
+# PostgreSQL, an IMAP server (dovecot), an SMTP sink (aiosmtpd), dovecot's submission server with
+# STARTTLS (a certificate for "localhost" from a local test CA; it relays to the sink) and an OAuth
+# token endpoint.
 # Each one is started only when its port does not answer yet. Usage (as root):
 #   eval "$(bash stubs/services.sh)"
 # Stdout carries only `export NAME='value'` lines (also written to $OBRIVIA_STATE/services.env);
@@ -11,6 +13,7 @@ ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 STUBS=$ROOT/stubs
 OBRIVIA_STATE=${OBRIVIA_STATE:-/tmp/obrivia-mails}
 PG_PORT=${PG_PORT:-55432} IMAP_PORT=${IMAP_PORT:-10143} SMTP_PORT=${SMTP_PORT:-10025} OAUTH_PORT=${OAUTH_PORT:-10080}
+STARTTLS_PORT=${STARTTLS_PORT:-10587}
 MAIL_HOST=127.0.0.1
 MAIL_USER=${MAIL_USER:-demo@obrivia.test}
 MAIL_PASSWORD=${MAIL_PASSWORD:-demo-password}
@@ -25,8 +28,10 @@ OBRIVIA_DATA=$OBRIVIA_STATE/data
 MAILHOME=$OBRIVIA_STATE/mail
 MAILDIR=$MAILHOME/Maildir
 DOVE=$OBRIVIA_STATE/dovecot
-EXPORTS=(OBRIVIA_DB OBRIVIA_DATA MAIL_HOST IMAP_PORT SMTP_PORT MAIL_USER MAIL_PASSWORD MAILDIR
-         OAUTH_URL OAUTH_CLIENT_ID OAUTH_CLIENT_SECRET OAUTH_REFRESH_TOKEN)
+TLS=$OBRIVIA_STATE/tls
+SSL_CERT_FILE=$TLS/ca-bundle.crt # the system's CAs and the test CA, for .NET's certificate checks
+EXPORTS=(OBRIVIA_DB OBRIVIA_DATA MAIL_HOST IMAP_PORT SMTP_PORT STARTTLS_PORT MAIL_USER MAIL_PASSWORD MAILDIR
+         OAUTH_URL OAUTH_CLIENT_ID OAUTH_CLIENT_SECRET OAUTH_REFRESH_TOKEN SSL_CERT_FILE)
 
 log() { echo "services.sh: $*" >&2; }
 die() { log "ERROR: $*"; exit 1; }
@@ -45,7 +50,7 @@ wait_up() { # NAME PORT SECONDS LOGFILE
 
 install_packages() {
   local p need=()
-  for p in postgresql dovecot-imapd python3-aiosmtpd passwd util-linux; do
+  for p in postgresql dovecot-imapd dovecot-submissiond python3-aiosmtpd passwd util-linux openssl ca-certificates; do
     [ "$(dpkg-query -W -f='${db:Status-Status}' "$p" 2>/dev/null)" = installed ] || need+=("$p")
   done
   if ((${#need[@]})); then
@@ -116,6 +121,20 @@ prepare_maildir() { # the first time, copies stubs/mail/FOLDER/*.eml into the Ma
   install -o "$o" -g "$o" -m 600 /dev/null "$MAILHOME/.demo-mail-loaded"
 }
 
+make_certs() { # a test CA and a certificate for "localhost" signed by it, for the submission server
+  if [ ! -s "$TLS/localhost.crt" ]; then
+    log "making a test CA and a certificate for localhost in $TLS"
+    install -d -m 755 "$TLS"
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=OBRIVIA test CA" \
+      -keyout "$TLS/ca.key" -out "$TLS/ca.crt" 2>/dev/null || die "openssl could not make the test CA"
+    openssl req -newkey rsa:2048 -nodes -subj "/CN=localhost" -keyout "$TLS/localhost.key" 2>/dev/null |
+      openssl x509 -req -CA "$TLS/ca.crt" -CAkey "$TLS/ca.key" -CAcreateserial -days 3650 \
+        -extfile <(echo "subjectAltName=DNS:localhost") -out "$TLS/localhost.crt" 2>/dev/null ||
+      die "openssl could not make the certificate for localhost"
+  fi
+  cat /etc/ssl/certs/ca-certificates.crt "$TLS/ca.crt" >"$SSL_CERT_FILE"
+}
+
 start_dovecot() {
   install -d -m 755 "$DOVE" "$DOVE/run" "$DOVE/state"
   printf '%s:{PLAIN}%s::::::\n' "$MAIL_USER" "$MAIL_PASSWORD" >"$DOVE/users.new"
@@ -133,9 +152,14 @@ base_dir = $DOVE/run
 state_dir = $DOVE/state
 instance_name = obrivia-dovecot
 log_path = $DOVE/dovecot.log
-protocols = imap
+protocols = imap submission
 listen = 127.0.0.1
-ssl = no
+ssl = yes
+ssl_cert = <$TLS/localhost.crt
+ssl_key = <$TLS/localhost.key
+hostname = localhost
+submission_relay_host = 127.0.0.1
+submission_relay_port = $SMTP_PORT
 disable_plaintext_auth = no
 auth_mechanisms = plain login xoauth2 oauthbearer
 first_valid_uid = 1
@@ -180,6 +204,12 @@ service imap-login {
     port = 0
   }
 }
+service submission-login {
+  inet_listener submission {
+    address = 127.0.0.1
+    port = $STARTTLS_PORT
+  }
+}
 EOF
   local f changed=
   for f in users oauth2.conf dovecot.conf; do
@@ -196,6 +226,7 @@ EOF
     doveadm -c "$DOVE/dovecot.conf" reload || die "dovecot reload failed (see $DOVE/dovecot.log)"
   fi
   wait_up dovecot "$IMAP_PORT" 30 "$DOVE/dovecot.log"
+  wait_up "dovecot submission" "$STARTTLS_PORT" 30 "$DOVE/dovecot.log"
 }
 
 start_smtp() { # aiosmtpd's Mailbox handler drops every message, for any recipient, into the user's INBOX
@@ -236,6 +267,7 @@ main() {
   start_postgres
   prepare_maildir
   start_oauth
+  make_certs
   start_dovecot
   start_smtp
   local v

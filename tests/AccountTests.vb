@@ -186,4 +186,24 @@ Public Class AccountTests
         Sql("UPDATE cMailUsers SET TokenType = 'O365' WHERE UserId = '1'")
         Assert.Null(Processes.getMailToken(id))
     End Sub
+
+    <Fact>
+    Public Sub TokenLookups_CloseTheirConnections()
+        SignIn()
+        Dim id = OAuthAccount("GMAIL", "GMAIL", "old", Setting("OAUTH_REFRESH_TOKEN"))
+        ' Two connections at most: a lookup that left its own open would soon find none.
+        Dim db = Setting("OBRIVIA_DB")
+        Environment.SetEnvironmentVariable("OBRIVIA_DB", db & ";Maximum Pool Size=2;Timeout=1")
+        Try
+            For i = 1 To 3
+                Assert.NotNull(Processes.getMailToken(id))
+                Assert.Equal("GMAIL", Processes.getMailUserInfo(id).TokenType)
+                Assert.Equal("GMAIL", Processes.getMailUserInfo().TokenType)
+                Assert.True(Processes.refreshMailToken(id, "1"))
+                Assert.True(Processes.getAuthMail(id, "1").AuthSuccess)
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("OBRIVIA_DB", db)
+        End Try
+    End Sub
 End Class

@@ -24,11 +24,11 @@ Public Class MailboxTests
         Return "Test-" & Guid.NewGuid().ToString("N")
     End Function
 
-    ''' <summary>Appends an unseen message (HTML with inline image logo@test, file report.txt) to the IMAP user's INBOX; Tag is its subject and gives its Message-ID. Its UID.</summary>
-    Private Shared Function Put(Tag As String) As Long
-        Dim body As New MimeKit.BodyBuilder With {.HtmlBody = "<p>Logo: <img src=""cid:logo@test""></p>"}
-        body.LinkedResources.Add("logo.png", {1, 2, 3}, New MimeKit.ContentType("image", "png")).ContentId = "logo@test"
-        body.Attachments.Add("report.txt", Text.Encoding.UTF8.GetBytes("Weekly report"))
+    ''' <summary>Appends an unseen message (HTML with an inline image, a file) to the IMAP user's INBOX; Tag is its subject and gives its Message-ID. Its UID.</summary>
+    Private Shared Function Put(Tag As String, Optional ImageId As String = "logo@test", Optional FileName As String = "report.txt") As Long
+        Dim body As New MimeKit.BodyBuilder With {.HtmlBody = "<p>Logo: <img src=""cid:" & ImageId & """></p>"}
+        body.LinkedResources.Add("logo.png", {1, 2, 3}, New MimeKit.ContentType("image", "png")).ContentId = ImageId
+        body.Attachments.Add(FileName, Text.Encoding.UTF8.GetBytes("Weekly report"))
         Dim m As New MimeKit.MimeMessage With {.Subject = Tag, .MessageId = Tag & "@obrivia.test", .Date = DateTimeOffset.Now, .Body = body.ToMessageBody()}
         m.From.Add(New MimeKit.MailboxAddress("Bob", "bob@partner.example"))
         m.To.Add(New MimeKit.MailboxAddress("Demo", Setting("MAIL_USER")))
@@ -40,8 +40,8 @@ Public Class MailboxTests
     End Function
 
     ''' <summary>Puts a message into INBOX and stores it with SyncDownloadMails; its stored id.</summary>
-    Private Shared Function Stored(Tag As String) As String
-        Dim uid = Put(Tag)
+    Private Shared Function Stored(Tag As String, Optional ImageId As String = "logo@test", Optional FileName As String = "report.txt") As String
+        Dim uid = Put(Tag, ImageId, FileName)
         Reception.SyncDownloadMails(Account, "INBOX", New List(Of Long) From {uid}, 50, "demo")
         Return Sql("SELECT MessageId FROM Emails WHERE Uid = @u AND ImapFolder = @f", P("u", uid, "f", "INBOX"))
     End Function
@@ -121,10 +121,12 @@ Public Class MailboxTests
     Public Sub NewFolder_RegistersTheParentFirst()
         SignIn()
         Dim id = CreateAccount()
+        ' Another account's "Projects" is not this account's parent.
+        Sql("INSERT INTO FFLDRS (MailAccountId, TablePK) VALUES ('other', 'Projects')")
         Assert.True(Processes.NewFolder(Nothing, NewRet(), "Projects/Alpha"))
         Assert.Equal("Projects;Alpha<Projects", CStr(Sql("SELECT string_agg(TableDS || COALESCE('<' || ParentId, ''), ';' ORDER BY TablePK) FROM FFLDRS WHERE MailAccountId = @a", P("a", id))))
         Assert.True(Processes.NewFolder(Nothing, NewRet(), "No such folder"))
-        Assert.Equal(2L, Sql("SELECT COUNT(*) FROM FFLDRS"))
+        Assert.Equal(3L, Sql("SELECT COUNT(*) FROM FFLDRS"))
     End Sub
 
     <Fact>
@@ -173,6 +175,7 @@ Public Class MailboxTests
         Dim id = Stored(tag)
         Dim mail = Reception.GetEmail(Account, id, "Server")
         Assert.Equal(tag, mail.Subject)
+        Assert.Equal(Sql("SELECT Uid FROM Emails WHERE MessageId = @id", P("id", id)), mail.Uid)
         Assert.True(mail.Seen)
         Assert.Equal("AQID", Assert.Single(mail.Images).B64)
         Assert.Equal("report.txt", Assert.Single(mail.Attachments).SafeFileName)
@@ -209,13 +212,14 @@ Public Class MailboxTests
     Public Sub LinkEmails_StoresFilesAndLinksBothMails()
         SignIn()
         CreateAccount()
-        Dim ids = {Stored(NewTag()), Stored(NewTag())}
+        ' The second mail's image id holds a "/", its file name has no dot.
+        Dim ids = {Stored(NewTag()), Stored(NewTag(), "part/logo@test", "README")}
         Dim ret = NewRet()
-        Assert.True(Processes.LinkEmails(Nothing, ret, String.Join("|", ids), "Customers", "C001", "INBOX"))
+        Assert.True(Processes.LinkEmails(Nothing, ret, String.Join("|", ids), "Customers", "C001", "INBOX"), ret.LastException?.Message)
         For Each id In ids
             Dim folder = IO.Path.Combine(Setting("OBRIVIA_DATA"), "Mails", "Customers", id)
             Assert.True(IO.File.Exists(IO.Path.Combine(folder, "logo@test.png")))
-            Assert.True(IO.File.Exists(IO.Path.Combine(folder, "report.txt")))
+            Assert.True(IO.File.Exists(IO.Path.Combine(folder, If(id = ids(0), "report.txt", "README"))))
             Assert.Equal(2L, Sql("SELECT COUNT(*) FROM EmailAttachments WHERE MessageId = @id AND Path LIKE @f || '%'", P("id", id, "f", folder)))
             Assert.Equal(True, Sql("SELECT e.IsLinked FROM Emails e JOIN EmailLinks l USING (MessageId) WHERE MessageId = @id AND ObjectName = @o AND ObjectId = @k", P("id", id, "o", "Customers", "k", "C001")))
         Next
@@ -226,5 +230,17 @@ Public Class MailboxTests
         ret = NewRet()
         Assert.True(Processes.LinkEmails(Nothing, ret, "", "Customers", "C001", "INBOX"))
         Assert.NotNull(ret.WarningMessage)
+
+        ' A stored mail that was deleted from the server is not linked.
+        Dim gone = Stored(NewTag())
+        Using imap As New Limilabs.Client.IMAP.Imap()
+            imap.Connect(Setting("MAIL_HOST"), CInt(Setting("IMAP_PORT")), False)
+            imap.UseBestLogin(Setting("MAIL_USER"), Setting("MAIL_PASSWORD"))
+            imap.SelectInbox()
+            imap.DeleteMessageByUID(Sql("SELECT Uid FROM Emails WHERE MessageId = @id", P("id", gone)))
+        End Using
+        ret = NewRet()
+        Assert.False(Processes.LinkEmails(Nothing, ret, gone, "Customers", "C001", "INBOX"))
+        Assert.Equal(MailConstants.idmsg_MailNotFound, ret.LastException.Message)
     End Sub
 End Class

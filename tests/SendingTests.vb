@@ -68,6 +68,8 @@ Public Class SendingTests
         Assert.Equal("c1@acme.test;c2@acme.test", Addresses(m.Cc))
         Assert.Equal("r1@acme.test;r2@acme.test", Addresses(m.ReplyTo))
         Assert.Equal(IO.Path.GetFileName(doc), m.Attachments.Single().ContentType.Name)
+        ' A document that can't be read stops the send.
+        Assert.Throws(Of LocalizedException)(Function() Mail.SendTemplateMail(to1, "ignored", "Again", "Welcome", New ArrayList From {doc, doc & ".missing"}, customer))
         IO.File.Delete(doc)
     End Sub
 
@@ -134,6 +136,22 @@ Public Class SendingTests
         Assert.Equal(Received(subject).MessageId, CStr(Sql("SELECT HeaderMessageId FROM Emails WHERE MessageId = @id", New BaseCollection From {{"id", id}})))
         Assert.Equal("Customers/C001", CStr(Sql("SELECT ObjectName || '/' || ObjectId FROM EmailLinks WHERE MessageId = @id", New BaseCollection From {{"id", id}})))
         Assert.Equal("%PDF-1", IO.File.ReadAllText(Folder(id) & "a.pdf"))
+
+        subject = Unique("No attachments")
+        Assert.True(Processes.SendEmail(New EntityCollection, NewRet(), "Customers", "C001", "a@acme.test", subject, "send", DBNull.Value, "plain"))
+        Assert.Empty(Received(subject).Attachments)
+
+        ' STARTTLS on the account's port, to a server whose certificate names only "localhost".
+        Sql("UPDATE sEmailAccounts SET UseSTARTTLS = true, SMTPHost = 'localhost', SMTPPort = @p", New BaseCollection From {{"p", Setting("STARTTLS_PORT")}})
+        MySession.Clear()
+        subject = Unique("Starttls")
+        Assert.True(Processes.SendEmail(New EntityCollection, NewRet(), "Customers", "C001", "a@acme.test", subject, "send", DBNull.Value, "tls", DBNull.Value))
+        Assert.NotNull(Delivered(subject))
+        Sql("UPDATE sEmailAccounts SET SMTPHost = @h", New BaseCollection From {{"h", Setting("MAIL_HOST")}})
+        MySession.Clear()
+        ret = NewRet()
+        Assert.False(Processes.SendEmail(New EntityCollection, ret, "Customers", "C001", "a@acme.test", Unique("Other name"), "send", DBNull.Value, "tls", DBNull.Value))
+        Assert.IsType(Of MailKit.Security.SslHandshakeException)(ret.LastException)
     End Sub
 
     <Fact>
@@ -242,5 +260,11 @@ Public Class SendingTests
         Dim saved = GlobalVars.ConfToken.MapPath("~/Temp/MailClient/") & "report.txt"
         Assert.Equal("downloadTempFile('/Download.aspx?file=" & Uri.EscapeDataString(saved) & "&delete=1')", ret.JSCode)
         Assert.StartsWith("Weekly report", IO.File.ReadAllText(saved))
+
+        ' A name the mail has no attachment of gives no link, not even to a file of that name here.
+        IO.File.WriteAllText("notes.txt", "not the mail's")
+        ret = NewRet()
+        Assert.False(Processes.DownloadAttachment(Nothing, ret, id, "notes.txt", "Server"))
+        IO.File.Delete("notes.txt")
     End Sub
 End Class

@@ -34,6 +34,8 @@ Namespace Limilabs.Client.SMTP
 
         Public Sub New()
             _client.ServerCertificateValidationCallback = AddressOf OnServerCertificate
+            ' As SslStream by default: no revocation check (the local test CA publishes no CRL).
+            _client.CheckCertificateRevocation = False
         End Sub
 
         Private Function OnServerCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) As Boolean
