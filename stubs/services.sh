@@ -70,6 +70,7 @@ start_postgres() {
   if ! up "$PG_PORT"; then
     install -d -o postgres -g postgres -m 700 "$pgdata" "$run"
     clear_stale_pid "$pgdata/postmaster.pid"
+    clear_stale_pid "$run/.s.PGSQL.$PG_PORT.lock" # PostgreSQL takes a zombie's pid there for a live server
     if [ ! -s "$pgdata/PG_VERSION" ]; then
       log "creating PostgreSQL cluster in $pgdata"
       runuser -u postgres -- "$bin/initdb" -D "$pgdata" -U postgres -A trust -E UTF8 --locale=C.UTF-8 \
