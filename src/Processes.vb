@@ -140,7 +140,7 @@ Public Class Processes
                 End If
                 ' No transaction is begun here, so each folder row is written by its own stored
                 ' call.
-                _f_NewFolder(MyMailSettings, client.GetFolders(), Folder, dm)
+                RegisterFolder(MyMailSettings, client.GetFolders(), Folder, dm)
                 client.Close()
             End Using
 
@@ -164,7 +164,7 @@ Public Class Processes
     ''' infoList writes nothing and still returns True. Recursion depth equals the folder's nesting
     ''' depth.
     ''' </summary>
-    Private Shared Function _f_NewFolder(ByVal account As OBRIVIA.Security.EmailAccount, ByVal infoList As IReadOnlyCollection(Of FolderInfo), ByVal folder As String, ByVal dm As OBRIVIA.Data.DataManager) As Boolean
+    Private Shared Function RegisterFolder(ByVal account As OBRIVIA.Security.EmailAccount, ByVal infoList As IReadOnlyCollection(Of FolderInfo), ByVal folder As String, ByVal dm As OBRIVIA.Data.DataManager) As Boolean
         For Each info As FolderInfo In infoList
 
             If info.Name = folder Then
@@ -185,7 +185,7 @@ Public Class Processes
                     ' The parent's TablePK is looked up among this account's folders. When the
                     ' lookup yields 0, the parent is registered first by the recursive call.
                     If dm.GetValue("select 1 from FFLDRS where MailAccountId = @MailAccountId and TablePK = @TablePK", New OBRIVIA.Utilities.General.BaseCollection From {{"MailAccountId", account.MailAccountId}, {"TablePK", info.Parent.Name}}) = 0 Then
-                        If _f_NewFolder(account, infoList, info.Parent.Name, dm) Then
+                        If RegisterFolder(account, infoList, info.Parent.Name, dm) Then
                             If Not dm.ExecuteStored("cpMailFolderUpd", ItemBC) Then
                                 Throw New Exception(dm.LastException.Message)
                             End If
@@ -407,7 +407,7 @@ Public Class Processes
 
 #End Region
 
-#Region "Accoutn"
+#Region "Account"
     ''' <summary>
     ''' Creates or updates the user's sEmailAccounts row. BASIC accounts are then tested by reading
     ''' unread mail, and OAuth accounts go through getAuthMail.
@@ -553,7 +553,7 @@ Public Class Processes
         ' A blank access token means the account has never finished OAuth sign-in. The caller then
         ' gets a ReAuth script with the provider's sign-in URL. Otherwise the existing token is
         ' refreshed.
-        If Util.IsBlank(dm.GetValue($"SELECT AccessToken FROM cMailUsers WHERE MailAccountId = '{MailAccountId.ToString().Replace("'", "''")}' AND TokenType = '{MailHelper.TokenType.Replace("'", "''")}'", Nothing)) Then
+        If Util.IsBlank(dm.GetValue($"SELECT AccessToken FROM cMailUsers WHERE MailAccountId = '{MailAccountId.Replace("'", "''")}' AND TokenType = '{MailHelper.TokenType.Replace("'", "''")}'", Nothing)) Then
             Select Case MailHelper.AccountTypeId
                 Case "OFFICE365"
                     ' Placeholders in the stored Office 365 endpoint are filled with the tenant,
@@ -565,7 +565,7 @@ Public Class Processes
                     ' than these two keep the stored endpoint unchanged.
                     MailHelper.AuthorizationEndpoint = MailHelper.AuthorizationEndpoint.Replace("{ClientId}", MailHelper.ClientId).Replace("{Redirect_Uri}", GetWebmailPath() & "AuthCallback.aspx").Replace("{Scopes}", MailHelper.Scopes).Replace("{guid}", Guid.NewGuid().ToString()).Replace("{MailAccountId}", MailAccountId)
             End Select
-            oAuthMail.AuthJSCode = "ReAuth('" & MailHelper.AuthorizationEndpoint.ToString() & "');"
+            oAuthMail.AuthJSCode = "ReAuth('" & MailHelper.AuthorizationEndpoint & "');"
             ' True here means only that the sign-in script was built. No token exists yet.
             oAuthMail.AuthSuccess = True
         Else
@@ -612,41 +612,39 @@ Public Class Processes
             Dim Client As New RestClient(String.Format(mailHelper.TokenEndpoint))
             Dim request As New RestRequest(Method.POST)
             request.AddHeader("Content-Type", "application/x-www-form-urlencoded")
-            request.AddParameter("client_id", CObj(mailHelper.ClientId))
+            request.AddParameter("client_id", mailHelper.ClientId)
             request.AddParameter("grant_type", "refresh_token")
             ' The scope parameter is sent only for Office 365; Gmail refresh requests go without
             ' it.
             If mailHelper.AccountTypeId = "OFFICE365" Then
-                request.AddParameter("scope", CObj(mailHelper.Scopes))
+                request.AddParameter("scope", mailHelper.Scopes)
             End If
-            request.AddParameter("refresh_token", CObj(oRefreshToken))
-            request.AddParameter("client_secret", CObj(mailHelper.ClientSecret))
+            request.AddParameter("refresh_token", oRefreshToken)
+            request.AddParameter("client_secret", mailHelper.ClientSecret)
 
             Dim response As IRestResponse = Client.Execute(request)
 
             ' Any status other than 200 returns False and leaves the stored tokens as they were.
             If response.StatusCode = Net.HttpStatusCode.OK Then
                 Dim Tokens = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(response.Content)
-                Dim access_token As String
                 ' A 200 response without access_token returns False before anything is written.
                 If Not Tokens.ContainsKey("access_token") Then Return False
-                access_token = Tokens.Item("access_token").ToString()
                 Dim Row As New OBRIVIA.Utilities.General.BaseCollection
-                Row.Add("PkUserMail", CObj(UserId))
-                Row.Add("TokenType", CObj(mailHelper.TokenType))
-                Row.Add("accessToken", CObj(Tokens.Item("access_token").ToString()))
+                Row.Add("PkUserMail", UserId)
+                Row.Add("TokenType", mailHelper.TokenType)
+                Row.Add("accessToken", Tokens.Item("access_token").ToString())
                 If mailHelper.AccountTypeId = "OFFICE365" Then
                     ' Only Office 365 rows get a new refresh token. For other account types, no
                     ' refreshToken parameter is passed to the procedure.
-                    Row.Add("refreshToken", CObj(Tokens.Item("refresh_token").ToString()))
+                    Row.Add("refreshToken", Tokens.Item("refresh_token").ToString())
                 End If
                 ' If the response has no "scope" entry, the dictionary lookup throws, control goes
                 ' to the Catch below, and nothing is stored.
-                Row.Add("scopes", CObj(Tokens.Item("scope").ToString()))
+                Row.Add("scopes", Tokens.Item("scope").ToString())
                 ' The expiry is the local time now plus the provider's expires_in seconds; for
                 ' example, 3600 gives a value one hour ahead.
-                Row.Add("expiryDate", CObj(DateAdd(DateInterval.Second, Tokens.Item("expires_in"), Date.Now)))
-                Row.Add("MailAccountId", CObj(MailAccountId))
+                Row.Add("expiryDate", DateAdd(DateInterval.Second, Tokens.Item("expires_in"), Date.Now))
+                Row.Add("MailAccountId", MailAccountId)
                 Return dm.ExecuteStored("cpMailUserUpd", Row)
             End If
             Return False
