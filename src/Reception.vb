@@ -256,7 +256,6 @@ Public Class Reception
 
     Private Shared Function getFromServer(ByVal EmailAccount As EmailAccount, ByVal MessageId As String,
                               ByVal getattachs As Boolean, Optional ByRef InEmail As IMail = Nothing) As MailItem
-        Dim Ret As MailItem
         Dim dm As New DataManager(gCoreName)
         Dim Email As MailItem = Nothing
         Dim flags As List(Of Flag) = Nothing
@@ -287,12 +286,12 @@ Public Class Reception
                     dm.ExecuteSql(String.Concat(idsql_updateMessageSeenFlagInSQL, Replace(MessageId, "'", "''"), gSINGLEQUOTE))
                     InEmail = New MailBuilder().CreateFromEml(imap.GetMessageByUID(uid))
                     flags = imap.GetFlagsByUID(uid)
-                    Email = New MailItem(EmailFromEmail(InEmail, flags, EmailAccount.Account)) With {.Uid = uid}
+                    Email = New MailItem(HeaderFromEmail(InEmail, flags, EmailAccount.Account)) With {.Uid = uid}
                     imap.Close()
                 Next
             End Using
         Else
-            Email = New MailItem(EmailFromEmail(InEmail, flags, EmailAccount.Account))
+            Email = New MailItem(HeaderFromEmail(InEmail, flags, EmailAccount.Account))
         End If
         'for the images
         Email.Images = New List(Of MailAttach)
@@ -314,8 +313,7 @@ Public Class Reception
         Next
         Email.BodyHTML = InEmail.Html
         dm.Close()
-        Ret = Email
-        Return Ret
+        Return Email
     End Function
 
 #End Region
@@ -323,7 +321,6 @@ Public Class Reception
     Private Shared Function getFromSQL(ByVal EmailAccount As EmailAccount, ByVal MessageId As String,
                               ByVal getattachs As Boolean, Optional ByRef InEmail As IMail = Nothing) As MailItem
 
-        Dim Ret As MailItem
         Dim Email = New MailItem
         Dim dm As New DataManager(gCoreName)
         dm.ExecuteSql(idsql_updateMessageSeenFlagInSQL & Replace(MessageId, "'", "''") & gSINGLEQUOTE)
@@ -377,8 +374,7 @@ Public Class Reception
             Email.Attachments.Add(attachAtr)
         Next
         dm.Close()
-        Ret = Email
-        Return Ret
+        Return Email
     End Function
 
 #End Region
@@ -455,7 +451,6 @@ Public Class Reception
     Public Shared Function DownloadMails(ByVal EmailAccount As EmailAccount, ByVal Folder As String,
                                          Optional ByVal Pagesize As Integer = 50, Optional aConfToken As Configuration.Tokens.ConfToken = Nothing) As List(Of Mails)
         If aConfToken Is Nothing Then aConfToken = GlobalVars.ConfToken
-        Dim Ret = New List(Of MailHeader)
         Dim Username As String = aConfToken.UserSecurity.UserName.ToString
         Dim dm As New DataManager(gCoreName)
         dm.Timeout = 60
@@ -501,7 +496,7 @@ Public Class Reception
                     End If
                     Dim EmailItem = New MailBuilder().CreateFromEml(Imap.GetMessageByUID(uid))
                     Dim flags As List(Of Flag) = Imap.GetFlagsByUID(uid)
-                    Dim MailHeader = EmailFromEmail(EmailItem, flags, EmailAccount.Account)
+                    Dim MailHeader = HeaderFromEmail(EmailItem, flags, EmailAccount.Account)
 
                     Dim Item As Mails = New Mails
                     Item.MessageId = System.Guid.NewGuid.ToString()
@@ -630,7 +625,7 @@ Public Class Reception
 
                         Dim EmailItem = New MailBuilder().CreateFromEml(Imap.GetMessageByUID(uid))
                         Dim flags As List(Of Flag) = Imap.GetFlagsByUID(uid)
-                        Dim MailHeader = EmailFromEmail(EmailItem, flags, EmailAccount.Account)
+                        Dim MailHeader = HeaderFromEmail(EmailItem, flags, EmailAccount.Account)
 
                         Dim Item As Mails = New Mails
                         Item.MessageId = System.Guid.NewGuid.ToString()
@@ -755,7 +750,7 @@ Public Class Reception
         If aLicenseStatus <> LicenseStatus.Valid Then
             Throw New ArgumentException(String.Format("Imap component is invalid, status={0}", aLicenseStatus))
         End If
-        Dim folderId As FolderInfo
+        Dim SearchFolder As FolderInfo
         Using Imap As New Imap
             Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
 
@@ -767,11 +762,11 @@ Public Class Reception
             End If
 
             If Folder = idsql_DEFAULTMAGICFOLDER Then
-                folderId = New CommonFolders(Imap.GetFolders).Inbox
+                SearchFolder = New CommonFolders(Imap.GetFolders).Inbox
             Else
-                folderId = Imap.GetFolders.Where(Function(f) f.Name.ToLower = Folder.ToLower)(0)
+                SearchFolder = Imap.GetFolders.Where(Function(f) f.Name.ToLower = Folder.ToLower)(0)
             End If
-            Imap.Examine(folderId)
+            Imap.Examine(SearchFolder)
             Dim xpr As ICriterion = Nothing
             If Not Util.IsBlank(MailAddress) Then
                 xpr = Expression.Or(Expression.Header(idgmxmd_from, MailAddress), Expression.Header(idgmxmd_to, MailAddress))
@@ -816,7 +811,7 @@ Public Class Reception
                 Dim uid As Long = uids(uids.Count - 1 - i - Pagesize * Page)
                 Dim Email = New MailBuilder().CreateFromEml(Imap.GetMessageByUID(uid))
                 Dim flags As List(Of Flag) = Imap.GetFlagsByUID(uid)
-                mailList.Add(EmailFromEmail(Email, flags, EmailAccount.Account))
+                mailList.Add(HeaderFromEmail(Email, flags, EmailAccount.Account))
             Next
             Imap.Close()
         End Using
@@ -831,7 +826,7 @@ Public Class Reception
     ''' <param name="accountName"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Shared Function EmailFromEmail(ByVal InEmail As IMail, ByVal flags As List(Of Flag), ByVal accountName As String) As MailHeader
+    Private Shared Function HeaderFromEmail(ByVal InEmail As IMail, ByVal flags As List(Of Flag), ByVal accountName As String) As MailHeader
         Dim dm As New DataManager(gCoreName)
         Dim mailAtr = New MailHeader() With {.MessageId = InEmail.MessageID, .Subject = InEmail.Subject,
                 .BodyText = InEmail.Text, .MailDate = InEmail.Date.GetValueOrDefault(), .IsForward = InEmail.IsForward,
@@ -842,7 +837,7 @@ Public Class Reception
         mailAtr.BodyText = System.Text.RegularExpressions.Regex.Replace(mailAtr.BodyText, idregexp_Tabs, gsEMPTYSTRING,
                                             System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If mailAtr.BodyText.Length > lgth_bodytext Then
-            mailAtr.BodyText = mailAtr.BodyText.Substring(0, 100) & gTHREEDOTS
+            mailAtr.BodyText = mailAtr.BodyText.Substring(0, lgth_bodytext) & gTHREEDOTS
         End If
         If InEmail.From.Count > 0 Then
             mailAtr.FromAddress = InEmail.From(0).Address
@@ -851,63 +846,63 @@ Public Class Reception
             End If
         End If
         If InEmail.To.Count > 0 Then
-            Dim tmp As New System.Text.StringBuilder
-            Dim tmp2 As New System.Text.StringBuilder
+            Dim Addresses As New System.Text.StringBuilder
+            Dim Names As New System.Text.StringBuilder
             For Each x In InEmail.To
                 If TypeOf x Is MailBox Then
                     If CType(x, MailBox).Address <> accountName Then
-                        If Not Util.IsBlank(tmp2.ToString) Then
-                            tmp2.Append(gVIRGULESP)
+                        If Not Util.IsBlank(Names.ToString) Then
+                            Names.Append(gVIRGULESP)
                         End If
-                        If Not Util.IsBlank(tmp.ToString) Then
-                            tmp.Append(gSEMICOLON)
+                        If Not Util.IsBlank(Addresses.ToString) Then
+                            Addresses.Append(gSEMICOLON)
                         End If
-                        tmp.Append(CType(x, MailBox).Address)
+                        Addresses.Append(CType(x, MailBox).Address)
                         If Util.IsBlank(x.Name) Then
-                            tmp2.Append(CType(x, MailBox).Address)
+                            Names.Append(CType(x, MailBox).Address)
                         Else
-                            tmp2.Append(x.Name)
+                            Names.Append(x.Name)
                         End If
                     End If
                 End If
 
             Next
-            If tmp.Length > 0 Then
+            If Addresses.Length > 0 Then
                 If mailAtr.FromAddress <> accountName Then
-                    mailAtr.MailTo = mailAtr.FromAddress & gSEMICOLON & tmp.ToString
+                    mailAtr.MailTo = mailAtr.FromAddress & gSEMICOLON & Addresses.ToString
                 Else
-                    mailAtr.MailTo = tmp.ToString
+                    mailAtr.MailTo = Addresses.ToString
                 End If
             Else
                 mailAtr.MailTo = mailAtr.FromAddress
             End If
-            mailAtr.MailToName = tmp2.ToString
+            mailAtr.MailToName = Names.ToString
         End If
         If InEmail.Cc.Count > 0 Then
-            Dim tmp As New System.Text.StringBuilder
-            Dim tmp2 As New System.Text.StringBuilder
+            Dim Addresses As New System.Text.StringBuilder
+            Dim Names As New System.Text.StringBuilder
             For Each x In InEmail.Cc
                 If TypeOf x Is MailBox Then
                     If CType(x, MailBox).Address <> accountName Then
 
-                        If Not Util.IsBlank(tmp2.ToString) Then
-                            tmp2.Append(gVIRGULESP)
+                        If Not Util.IsBlank(Names.ToString) Then
+                            Names.Append(gVIRGULESP)
                         End If
-                        If Not Util.IsBlank(tmp.ToString) Then
-                            tmp.Append(gSEMICOLON)
+                        If Not Util.IsBlank(Addresses.ToString) Then
+                            Addresses.Append(gSEMICOLON)
                         End If
-                        tmp.Append(CType(x, MailBox).Address)
+                        Addresses.Append(CType(x, MailBox).Address)
                         If Util.IsBlank(x.Name) Then
-                            tmp2.Append(CType(x, MailBox).Address)
+                            Names.Append(CType(x, MailBox).Address)
                         Else
-                            tmp2.Append(x.Name)
+                            Names.Append(x.Name)
                         End If
                     End If
                 End If
 
             Next
-            mailAtr.MailCC = tmp.ToString
-            mailAtr.MailCCName = tmp2.ToString
+            mailAtr.MailCC = Addresses.ToString
+            mailAtr.MailCCName = Names.ToString
         End If
         If Not flags Is Nothing Then
             For Each x In flags
