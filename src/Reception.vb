@@ -38,7 +38,7 @@ Public Class Reception
         If Not dm.GetValue(String.Format(idsql_GetFolders, EmailAccount.MailAccountId)) > 0 Then
             Using Imap = New Imap
                 Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
-                If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+                If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                     Imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
                 Else
                     Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -137,7 +137,7 @@ Public Class Reception
             End If
             Using Imap As New Imap
                 Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
-                If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+                If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                     Imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
                 Else
                     Dim token = Processes.getMailToken(MailAccountId)
@@ -226,7 +226,7 @@ Public Class Reception
         Else
             Using imap = New Imap
                 imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
-                If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+                If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                     imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
                 Else
                     Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -262,7 +262,7 @@ Public Class Reception
         If InEmail Is Nothing Then
             Using imap As New Imap
                 imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
-                If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+                If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                     imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
                 Else
                     Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -354,7 +354,7 @@ Public Class Reception
 
         dt = dm.DataTable(String.Format(idsql_GetEmailImages, Replace(MessageId, "'", "''")))
         For Each attach As DataRow In dt.Rows
-            Dim imageAtr As New MailAttach With {.ContentType = attach(idkey_contenttype).ToString, .AttachmentId = attach(idkey_attachmentdd).ToString}
+            Dim imageAtr As New MailAttach With {.ContentType = attach(idkey_contenttype).ToString, .AttachmentId = attach(idkey_attachmentid).ToString}
             imageAtr.Data = File.ReadAllBytes(attach(idkey_path))
             imageAtr.Size = attach(idkey_size)
 
@@ -364,7 +364,7 @@ Public Class Reception
         Email.Attachments = New List(Of MailAttach)
         dt = dm.DataTable(String.Format(idsql_GetEmailAttachs, Replace(MessageId, "'", "''")))
         For Each attach As DataRow In dt.Rows
-            Dim attachAtr = New MailAttach With {.ContentType = attach(idkey_contenttype).ToString, .AttachmentId = attach(idkey_attachmentdd).ToString}
+            Dim attachAtr = New MailAttach With {.ContentType = attach(idkey_contenttype).ToString, .AttachmentId = attach(idkey_attachmentid).ToString}
             If getattachs Then
 
                 attachAtr.Data = File.ReadAllBytes(attach(idkey_path))
@@ -470,7 +470,7 @@ Public Class Reception
             Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
 
 
-            If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+            If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                 Imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
             Else
                 Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -613,7 +613,7 @@ Public Class Reception
 
             Using Imap = New Imap
                 Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
-                If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+                If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                     Imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
                 Else
                     Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -754,7 +754,7 @@ Public Class Reception
         Using Imap As New Imap
             Imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
 
-            If EmailAccount.AuthTypeId = idsql_AuthOap2NativeType Then
+            If EmailAccount.AuthTypeId = idsql_AuthBasicType Then
                 Imap.UseBestLogin(EmailAccount.UserName, EmailAccount.MailPassword)
             Else
                 Dim token = Processes.getMailToken(EmailAccount.MailAccountId)
@@ -1078,7 +1078,7 @@ Public Class Reception
             End While
             Dim path As String = Folder & namewithext & extension
             aBaseCollection.Item(idkey_messageid) = MessageId
-            aBaseCollection.Item(idkey_attachmentdd) = attach.AttachmentId
+            aBaseCollection.Item(idkey_attachmentid) = attach.AttachmentId
             aBaseCollection.Item(idkey_safefilename) = namewithext & extension
             aBaseCollection.Item(idkey_contenttype) = attach.ContentType
             aBaseCollection.Item(idkey_path) = path
@@ -1107,7 +1107,7 @@ Public Class Reception
             End While
             Dim path = Folder & namewithext & extension
             aBaseCollection.Item(idkey_messageid) = MessageId
-            aBaseCollection.Item(idkey_attachmentdd) = Guid.NewGuid.ToString
+            aBaseCollection.Item(idkey_attachmentid) = Guid.NewGuid.ToString
             aBaseCollection.Item(idkey_safefilename) = namewithext & extension
             aBaseCollection.Item(idkey_contenttype) = attach.ContentType
             aBaseCollection.Item(idkey_path) = path

@@ -10,7 +10,7 @@ Public Class Sending
         If dm Is Nothing Then dm = New DataManager()
         Dim mb = New Limilabs.Mail.MailBuilder()
         mb.Html = "<p>" & Convert.ToString(Body) & "</p>"
-        mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+        mb.Subject = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
         mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
 
         If [To].Contains(";") Then
@@ -41,7 +41,7 @@ Public Class Sending
             Next
         End If
         Dim message As Limilabs.Mail.IMail = mb.Create()
-        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_AMPERSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
                 smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
@@ -84,12 +84,12 @@ Public Class Sending
 
             mb = New Limilabs.Mail.MailBuilder()
             mb.Html = html
-            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.Subject = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
         Else
             Dim reply As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
             reply.Html = Convert.ToString(Body)
-            reply.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            reply.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb = reply.Reply(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             mb.To.Clear()
         End If
@@ -122,7 +122,7 @@ Public Class Sending
             Next
         End If
         Dim message As Limilabs.Mail.IMail = mb.Create()
-        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_AMPERSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
                 smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
@@ -165,12 +165,12 @@ Public Class Sending
 
             mb = New Limilabs.Mail.MailBuilder()
             mb.Html = html
-            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.Subject = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
         Else
             Dim replyAll As Limilabs.Mail.ReplyBuilder = getOriginalMail(EmailAccount, MessageId, dm).Reply
             replyAll.Html = Convert.ToString(Body)
-            replyAll.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            replyAll.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb = replyAll.ReplyToAll(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             mb.To.Clear()
             mb.Cc.Clear()
@@ -203,7 +203,7 @@ Public Class Sending
             Next
         End If
         Dim message As Limilabs.Mail.IMail = mb.Create()
-        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_AMPERSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
                 smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
@@ -238,7 +238,7 @@ Public Class Sending
         If Mode = cns.global.FienMailsTXCreate Then
             Dim bc As BaseCollection = New BaseCollection()
             bc.Item(cns.global.tMessageIds) = MessageIds
-            bc.Item(cns.global.tSize) = ObjectName
+            bc.Item(cns.global.tObjectName) = ObjectName
             bc.Item(cns.global.tColId) = ObjectId
             If dm.ExecuteStored(cns.global.Deletes, bc) Then
                 If dm.GetValue(cns.global.FienMailsTXCount, New BaseCollection From {{"MessageId", MessageIds}}) = 0 Then
@@ -381,7 +381,7 @@ Public Class Sending
 
             mb = New Limilabs.Mail.MailBuilder()
             mb.Html = html
-            mb.Subject = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            mb.Subject = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             mb.From.Add(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             If Attachs Then
                 Dim td As DataTable = dm.DataTable(cns.global.fienMailsTXSelectByMessageId, New BaseCollection From {{"MessageId", MessageId}})
@@ -392,7 +392,7 @@ Public Class Sending
         Else
             Dim fwd As Limilabs.Mail.ForwardBuilder = getOriginalMail(EmailAccount, MessageId, dm).Forward
             fwd.Html = Convert.ToString(Body)
-            fwd.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_APERLUSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
+            fwd.SubjectReplyTemplate = Subject.Replace(cns.global.gSYM_AMPERSAND, cns.global.gSYM_APOSTROPHE).Replace(cns.global.gSYM_ANGLEBRACKETLEFT, cns.global.gSYM_ANGLEBRACKETRIGHT)
             fwd.IncludeAttachments = Attachs
             mb = fwd.Forward(New Limilabs.Mail.Headers.MailBox(EmailAccount.Account, EmailAccount.VisibleName))
             mb.To.Clear()
@@ -427,7 +427,7 @@ Public Class Sending
             Next
         End If
         Dim message As Limilabs.Mail.IMail = mb.Create()
-        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_APERLUSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
+        message.Subject = message.Subject.Replace(cns.global.gSYM_HASH, cns.global.gSYM_AMPERSAND).Replace(cns.global.gSYM_ANGLEBRACKETRIGHT, cns.global.gSYM_ANGLEBRACKETLEFT)
         Using smtp As New Limilabs.Client.SMTP.Smtp()
             If EmailAccount.UseSTARTTLS Then
                 smtp.Connect(EmailAccount.SMTPHost, EmailAccount.SMTPPort, False)
