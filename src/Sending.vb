@@ -247,8 +247,7 @@ Public Class Sending
                 End If
             End If
         Else
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
-            Dim td As DataTable = dm.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageIds}})
+            Dim td As DataTable = dm.DataTable(cns.global.fienMailsTXSelectAttributes, New BaseCollection From {{"MessageId", MessageIds}})
             For Each row As DataRow In td.Rows
                 If dm.GetValue(cns.global.FienMailsTXCount, New BaseCollection From {{"MessageId", MessageIds}}) > 0 Then
                     Dim aff As Integer = dm.ExecuteSql(cns.global.FienMailsTXDeleteMessageId, New BaseCollection From {{"MessageId", MessageIds}})
@@ -268,7 +267,7 @@ Public Class Sending
     End Function
 
     Shared Function DeleteMailImap(EmailAccount As EmailAccount, Uids As String, Folder As String, dm As DataManager)
-        Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo
+        Dim ImapFolder As Limilabs.Client.IMAP.FolderInfo
         Using imap As New Limilabs.Client.IMAP.Imap()
             imap.Connect(EmailAccount.PopImapHost, EmailAccount.PopImapPort, EmailAccount.UseSSL)
             If EmailAccount.AuthTypeId = cns.global.gBasic Then
@@ -278,8 +277,8 @@ Public Class Sending
                 imap.LoginOAUTH2(EmailAccount.UserName, token)
             End If
 
-            InboxFolder = imap.GetFolders().Where(Function(f) f.Name.ToLower() = Folder.ToLower()).ElementAtOrDefault(0)
-            imap.Select(InboxFolder)
+            ImapFolder = imap.GetFolders().Where(Function(f) f.Name.ToLower() = Folder.ToLower()).ElementAtOrDefault(0)
+            imap.Select(ImapFolder)
             Dim uids_ As List(Of Long) = imap.Search(Limilabs.Client.IMAP.Expression.UID(Limilabs.Client.IMAP.Range.One(Uids)))
             If uids_.Count = 0 Then
                 imap.Close()
@@ -334,11 +333,10 @@ Public Class Sending
                 Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
                 imap.LoginOAUTH2(EmailAccount.UserName, token)
             End If
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
-            Dim td As DataTable = dm.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageId}})
+            Dim td As DataTable = dm.DataTable(cns.global.fienMailsTXSelectAttributes, New BaseCollection From {{"MessageId", MessageId}})
             For Each row As DataRow In td.Rows
-                Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
-                imap.Select(InboxFolder)
+                Dim ImapFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
+                imap.Select(ImapFolder)
                 uid = imap.Search(Limilabs.Client.IMAP.Expression.UID(Limilabs.Client.IMAP.Range.One(row("uid"))))(0)
                 Dim mb As New Limilabs.Mail.MailBuilder()
                 mail = mb.CreateFromEml(imap.GetMessageByUID(uid))
@@ -355,16 +353,14 @@ Public Class Sending
             imap.Close()
         End Using
         If mailClientPath Is Nothing Then Throw New IO.FileNotFoundException(idmsg_AttachmentNotFound, SafeFileName)
-        Dim lnkd = New Utilities.Download With {.Path = mailClientPath & SafeFileName, .DeleteAfterDownload = True}.GetLink()
-        Return lnkd
+        Return New Utilities.Download With {.Path = mailClientPath & SafeFileName, .DeleteAfterDownload = True}.GetLink()
 
     End Function
 
     Shared Function DownloadAttachmentBD(MessageId As String, SafeFileName As String, Optional ByVal dm As DataManager = Nothing) As String
         If dm Is Nothing Then dm = New DataManager()
         Dim path As String = Convert.ToString(dm.GetValue(cns.global.fienMailsTXSelectAttributePath, New BaseCollection From {{"MessageId", MessageId}, {"SafeFileName", SafeFileName}}))
-        Dim lnkd = New Utilities.Download With {.Path = path, .DeleteAfterDownload = False}.GetLink()
-        Return lnkd
+        Return New Utilities.Download With {.Path = path, .DeleteAfterDownload = False}.GetLink()
     End Function
 
     Shared Function ForwardEmail(ObjectName As String, ObjectId As String, EmailAccount As EmailAccount, MessageId As String, [To] As String, Subject As String, Mode As String, ByRef Ret As ProcessManager.ProcessHelper, Attachs As Boolean, Optional CC As Object = Nothing, Optional Body As Object = Nothing, Optional Attachments As Object = Nothing, Optional ByVal dm As DataManager = Nothing) As Object
@@ -467,11 +463,10 @@ Public Class Sending
                 Dim token As String = Processes.getMailToken(EmailAccount.MailAccountId)
                 imap.LoginOAUTH2(EmailAccount.UserName, token)
             End If
-            Dim strQuery As String = cns.global.fienMailsTXSelectAttributes
-            Dim td As DataTable = DM.DataTable(String.Format(strQuery), New BaseCollection From {{"MessageId", MessageId}})
+            Dim td As DataTable = DM.DataTable(cns.global.fienMailsTXSelectAttributes, New BaseCollection From {{"MessageId", MessageId}})
             For Each row As DataRow In td.Rows
-                Dim InboxFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
-                imap.Select(InboxFolder)
+                Dim ImapFolder As Limilabs.Client.IMAP.FolderInfo = imap.GetFolders().Where(Function(f) f.Name.ToLower() = row("imapfolder").ToLower()).ElementAtOrDefault(0)
+                imap.Select(ImapFolder)
                 Dim mb As New Limilabs.Mail.MailBuilder()
                 retMail = mb.CreateFromEml(imap.GetMessageByUID(row("uid")))
             Next
@@ -481,7 +476,6 @@ Public Class Sending
     End Function
 
     Private Shared Sub SslValidation(sender As Object, e As Limilabs.Client.ServerCertificateValidateEventArgs)
-        Dim subjectName As String = e.Certificate.Subject
         If e.SslPolicyErrors = Net.Security.SslPolicyErrors.None Then
             e.IsValid = True
         Else
