@@ -141,8 +141,7 @@ Public Class Mail
                         End If
                     Next
                 Else
-                    Dim mailto As New MailAddress(ReplyTo)
-                    Mail.ReplyToList.Add(mailto)
+                    Mail.ReplyToList.Add(New MailAddress(ReplyTo))
                 End If
             End If
 
@@ -356,16 +355,15 @@ Public Class Mail
     ''' </summary>
     Public Shared Function MailAccountChangePassword(Entity As EntityObject, MailAccountId As String, MailPassword As String, ByRef Ret As Processing.ProcessManager.ProcessHelper) As Boolean
         Try
-            Dim Foc As EntityObject = Entity
             ' The current user's token is read directly. Without a logged-in token, the failure is
             ' caught and reported through Ret.
-            Dim g = GlobalVars.ConfToken.UserSecurity.EmailAccountSettings
-            If Not g Is Nothing AndAlso g.MailAccountId = MailAccountId Then
-                If Not MailPassword = g.MailPassword Then
-                    Foc(EntityFields._password) = MailPassword
+            Dim mailAc = GlobalVars.ConfToken.UserSecurity.EmailAccountSettings
+            If Not mailAc Is Nothing AndAlso mailAc.MailAccountId = MailAccountId Then
+                If Not MailPassword = mailAc.MailPassword Then
+                    Entity(EntityFields._password) = MailPassword
                     ' The cached session password is updated only after the record is saved, so
                     ' the session and the stored account stay in step.
-                    If Not Foc.Update(True) Then Ret.Success = False Else g.MailPassword = MailPassword : Ret.SuccessMessage = "EMail Account password saved with success." : Ret.Success = True
+                    If Not Entity.Update(True) Then Ret.Success = False Else mailAc.MailPassword = MailPassword : Ret.SuccessMessage = "EMail Account password saved with success." : Ret.Success = True
                 Else
                     ' An unchanged password counts as success and nothing is written.
                     Ret.WarningMessage = "You are not changing the password." : Ret.Success = True
