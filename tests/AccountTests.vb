@@ -1,4 +1,4 @@
-' Jobs 1-4 and 24-26: mail accounts, their SMTP test and OAuth tokens.
+' Mail accounts, their SMTP test and OAuth tokens.
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Objects
 Imports OBRIVIA.Processing.ProcessManager

@@ -1,4 +1,4 @@
-' Jobs 6-17: object settings, folders, reading, storing and linking mail.
+' Object settings, folders, reading, storing and linking mail.
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Web
 

@@ -1,6 +1,6 @@
-' Jobs 5 and 18-23: template mail, sending, replying, forwarding, deleting and attachments. A sent
-' message is read where the SMTP stand-in delivered it; stored originals come from the INBOX
-' through SyncDownloadMails or from a send in Mode create.
+' Template mail, sending, replying, forwarding, deleting and attachments. A sent message is read
+' where the SMTP stand-in delivered it; stored originals come from the INBOX through
+' SyncDownloadMails or from a send in Mode create.
 Imports System.Net.Mail
 Imports OBRIVIA.Exceptions
 Imports OBRIVIA.Objects
